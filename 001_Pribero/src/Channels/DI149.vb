@@ -325,6 +325,7 @@ Namespace Channels
             _OverSamplingFactor = 1
             _dataRange.Maximum = 15
             _dataRange.Minimum = 0
+            _IOdirection = IODirection.Output
         End Sub
 
 

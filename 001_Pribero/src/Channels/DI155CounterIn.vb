@@ -71,16 +71,16 @@ Public Class DI155CounterIn : Implements ICounter, IIn
             Return GetActualSampleRate(_sampleRate)
         End Get
         Set(ByVal value As Double)
-            ' Writes the raw request to every channel at device positions 0 to 10 and casts each
+            ' Writes the raw request to every channel at device positions 0 to 6 and casts each
             ' one to its expected type.
             Dim i As Integer = 0
-            While i < 8
+            While i < 4
                 DirectCast(_Device.Channels(i), DI155AnalogVoltageIn)._sampleRate = value
                 i = i + 1
             End While
-            DirectCast(_Device.Channels(8), DI155DigitalIn)._sampleRate = value
-            DirectCast(_Device.Channels(9), DI155FrequencyIn)._sampleRate = value
-            DirectCast(_Device.Channels(10), DI155CounterIn)._sampleRate = value
+            DirectCast(_Device.Channels(4), DI155DigitalIn)._sampleRate = value
+            DirectCast(_Device.Channels(5), DI155FrequencyIn)._sampleRate = value
+            DirectCast(_Device.Channels(6), DI155CounterIn)._sampleRate = value
         End Set
     End Property
     Public ReadOnly Property DataRange() As Range(Of Double) Implements IChannel.DataRange
@@ -200,8 +200,8 @@ Public Class DI155CounterIn : Implements ICounter, IIn
 
     Private Function GetScanListSize() As Integer
         Dim size As Integer = 0
-        ' Counts enabled channels at positions 0 to 10.
-        For i As Integer = 0 To 10
+        ' Counts enabled channels at positions 0 to 6.
+        For i As Integer = 0 To 6
             If _Device.Channels(i).Enabled Then
                 size = size + 1
             End If

@@ -90,14 +90,14 @@ Public Class DI155DigitalIn
 			return GetActualSampleRate(_sampleRate)
 		end get
 		set (Value As Double)
-			' Writes the same requested rate to channels 0 to 10. The casts require exactly this
+			' Writes the same requested rate to channels 0 to 6. The casts require exactly this
 			' layout and throw InvalidCastException otherwise.
-			For i as Integer = 0 to 7
+			For i as Integer = 0 to 3
 				DirectCast(_Device.Channels(i), DI155AnalogVoltageIn)._sampleRate = Value
 			Next
-			DirectCast(_Device.Channels(8), DI155DigitalIn)._sampleRate = Value
-			DirectCast(_Device.Channels(9), DI155FrequencyIn)._sampleRate = Value
-			DirectCast(_Device.Channels(10), DI155CounterIn)._sampleRate = Value
+			DirectCast(_Device.Channels(4), DI155DigitalIn)._sampleRate = Value
+			DirectCast(_Device.Channels(5), DI155FrequencyIn)._sampleRate = Value
+			DirectCast(_Device.Channels(6), DI155CounterIn)._sampleRate = Value
 		End Set
 	End Property
 	
@@ -237,8 +237,8 @@ Public Class DI155DigitalIn
 	
 	Private Function GetScanListSize() As Integer
 		Dim size As Integer = 0
-		' Counts channels 0 to 10 only, so Channels must hold at least 11 entries.
-		For i as integer = 0 to 10
+		' Counts channels 0 to 6, the inputs.
+		For i as integer = 0 to 6
 			If (Me._Device.Channels(i).Enabled) Then
 				size += 1
 			End If
@@ -249,8 +249,8 @@ Public Class DI155DigitalIn
 	    
 	''' <summary>
 	''' The pacer divisor is round(750000 / (channels x rate)), clamped to 75..65535. The result is
-	''' 750000 / (channels x divisor). Example: 11 channels at 1000 Hz give 68, clamped to 75,
-	''' giving 909.09 Hz. No enabled channels returns 0. A rate of 0 or less throws.
+	''' 750000 / (channels x divisor). Example: 7 channels at 2000 Hz give 54, clamped to 75,
+	''' giving 1428.57 Hz. No enabled channels returns 0. A rate of 0 or less throws.
 	''' </summary>
 	Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
 		If (_desiredSampleRate > 0) Then

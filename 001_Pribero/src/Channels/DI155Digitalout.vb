@@ -17,6 +17,7 @@ Public Class DI155DigitalOut
 		Me._Device = device
 		Me._enabled = False
 		Me._number = 11
+		Me._IOdirection = IODirection.Output
 		Me._acquisitionMethod = OversamplingMethod.LastPoint
 		Me._OverSamplingFactor = 1
 		Me._dataRange.Maximum = 15

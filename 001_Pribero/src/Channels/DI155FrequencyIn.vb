@@ -143,13 +143,13 @@ Public Class DI155FrequencyIn : Implements IFrequency, IIn
             ' Stores the raw request on every channel of the device so they all share one rate. A
             ' cast throws InvalidCastException if the channel at that position is of another type.
             Dim i As Integer = 0
-            While i < 8
+            While i < 4
                 DirectCast(_Device.Channels(i), DI155AnalogVoltageIn)._sampleRate = value
                 i = i + 1
             End While
-            DirectCast(_Device.Channels(8), DI155DigitalIn)._sampleRate = value
-            DirectCast(_Device.Channels(9), DI155FrequencyIn)._sampleRate = value
-            DirectCast(_Device.Channels(10), DI155CounterIn)._sampleRate = value
+            DirectCast(_Device.Channels(4), DI155DigitalIn)._sampleRate = value
+            DirectCast(_Device.Channels(5), DI155FrequencyIn)._sampleRate = value
+            DirectCast(_Device.Channels(6), DI155CounterIn)._sampleRate = value
         End Set
     End Property
 
@@ -322,9 +322,8 @@ Public Class DI155FrequencyIn : Implements IFrequency, IIn
     End Function
     Private Function GetScanListSize() As Integer
         Dim size As Integer = 0
-        ' Counts enabled channels among device positions 0 to 10, so Channels must hold at least
-        ' 11 entries.
-        For i As Integer = 0 To 10
+        ' Counts enabled channels among device positions 0 to 6, the inputs.
+        For i As Integer = 0 To 6
             If _Device.Channels(i).Enabled Then
                 size = size + 1
             End If

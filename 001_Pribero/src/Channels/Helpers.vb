@@ -12,7 +12,7 @@ Public NotInheritable Class Helpers
 	''' Return a string that describes the set of interfaces that are implemented in the type listed.
 	''' </summary>
 	''' <param name="channel">The channel type to describe.</param>
-	Public Function GetChannelTypeName(channel As Type) As String
+	Public Shared Function GetChannelTypeName(channel As Type) As String
 		Dim type As String = ""
 		
 		If GetType(Channels.IAnalogVoltage).IsAssignableFrom(channel) Then
