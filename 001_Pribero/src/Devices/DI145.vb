@@ -50,7 +50,7 @@ Public Class DI145
 #Region "Constructor"
     Public Sub New()
         MyBase.New()
-        _Connection = New Pribero.Connections.UsbConnection(GetType(DI145))
+        Connection = New Pribero.Connections.UsbConnection(GetType(DI145))
 
         'Populate scan list
         _scanList = New List(Of IChannel)
@@ -760,9 +760,21 @@ Public Class DI145
                                             CType(_Channels(_scanList(channelOffset).Number), DI145DigitalIn)._tailIndex = 0
                                         End If
                                     End If
+                                    ' Digital alone has a word of its own in each scan.
+                                    If _channelsEnabled = 1 Then scanlistIndex += 2
                                 End If
                                 'buffer index is set
                                 bufferIndex += 1
+                                ' Restart the head when the end of the ring is reached, as DI149 and DI155 do
+                                If bufferIndex >= _DataBuffer.Length Then
+                                    bufferIndex = 0
+                                    _currentWrapCount += 1
+                                    If TypeOf (_Channels(currentChannel)) Is DI145AnalogVoltageIn Then
+                                        CType(_Channels(currentChannel), DI145AnalogVoltageIn)._currentWrapCount = _currentWrapCount
+                                    Else
+                                        CType(_Channels(currentChannel), DI145DigitalIn)._currentWrapCount = _currentWrapCount
+                                    End If
+                                End If
 
                             Next
                         Next

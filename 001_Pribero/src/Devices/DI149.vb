@@ -67,7 +67,7 @@ Namespace Devices
 
             ' Each channel's array index must equal its _Number, because ProcessBinaryData looks
             ' channels up by Number in _Channels.
-            _Connection = New Pribero.Connections.UsbConnection(GetType(DI149))
+            Connection = New Pribero.Connections.UsbConnection(GetType(DI149))
             _scanList = New List(Of IChannel)
             ' Redimension (clear) the channel list
             System.Array.Clear(_Channels, 0, _Channels.Count)

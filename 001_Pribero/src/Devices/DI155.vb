@@ -43,7 +43,7 @@ Namespace Devices
 
         Public Sub New()
             ' Initialize the connection
-            _Connection = New UsbConnection(GetType(DI155))
+            Connection = New UsbConnection(GetType(DI155))
 
             _scanList = New List(Of IChannel)
 
