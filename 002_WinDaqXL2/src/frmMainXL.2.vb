@@ -57,7 +57,7 @@ Partial Public Class frmMainXL
                     ' Any failure creating the instance or opening the workbook is reported as
                     ' Excel missing, and End stops the whole program.
                     guid = New Guid("{00024500-0000-0000-C000-000000000046}")
-                    xlsApp = Activator.CreateInstance(Type.GetTypeFromCLSID(guid))
+                    xlsApp = CreateObject("Excel.Application")
                     xlsWB = xlsApp.Workbooks.Open(txtExistingSheet.Text)
                     xlsSheet = xlsWB.Worksheets(1)
                     xlsApp.Visible = True
@@ -69,7 +69,7 @@ Partial Public Class frmMainXL
                 'establish new xls handles and new spreadsheet
                 Try
                     guid = New Guid("{00024500-0000-0000-C000-000000000046}")
-                    xlsApp = Activator.CreateInstance(Type.GetTypeFromCLSID(guid))
+                    xlsApp = CreateObject("Excel.Application")
                     xlsWB = xlsApp.Workbooks.Add
                     xlsSheet = xlsWB.Worksheets(1)
                     xlsApp.Visible = True
@@ -85,7 +85,7 @@ Partial Public Class frmMainXL
                 xlsApp = Nothing
                 'establish new xls handles and new spreadsheet
                 guid = New Guid("{00024500-0000-0000-C000-000000000046}")
-                xlsApp = Activator.CreateInstance(Type.GetTypeFromCLSID(guid))
+                xlsApp = CreateObject("Excel.Application")
                 xlsWB = xlsApp.Workbooks.Add
                 xlsSheet = xlsWB.Worksheets(1)
                 xlsApp.Visible = True
@@ -96,7 +96,7 @@ Partial Public Class frmMainXL
                     If (xlsApp.Workbooks.Count) = 0 Then
                         'establish new xls handles and new spreadsheet
                         guid = New Guid("{00024500-0000-0000-C000-000000000046}")
-                        xlsApp = Activator.CreateInstance(Type.GetTypeFromCLSID(guid))
+                        xlsApp = CreateObject("Excel.Application")
                         xlsWB = xlsApp.Workbooks.Add
                         xlsSheet = xlsWB.Worksheets(1)
                         xlsApp.Visible = True
@@ -108,7 +108,7 @@ Partial Public Class frmMainXL
                     If (xlsApp.Workbooks.Count) = 0 Then
                         'establish new xls handles and new spreadsheet
                         guid = New Guid("{00024500-0000-0000-C000-000000000046}")
-                        xlsApp = Activator.CreateInstance(Type.GetTypeFromCLSID(guid))
+                        xlsApp = CreateObject("Excel.Application")
                         xlsWB = xlsApp.Workbooks.Add
                         xlsSheet = xlsWB.Worksheets(1)
                         xlsApp.Visible = True

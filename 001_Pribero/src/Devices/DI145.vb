@@ -769,11 +769,12 @@ Public Class DI145
                                 If bufferIndex >= _DataBuffer.Length Then
                                     bufferIndex = 0
                                     _currentWrapCount += 1
-                                    If TypeOf (_Channels(currentChannel)) Is DI145AnalogVoltageIn Then
-                                        CType(_Channels(currentChannel), DI145AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                                    Else
-                                        CType(_Channels(currentChannel), DI145DigitalIn)._currentWrapCount = _currentWrapCount
-                                    End If
+                                End If
+                                ' Each channel takes the new count with its next value
+                                If TypeOf (_Channels(currentChannel)) Is DI145AnalogVoltageIn Then
+                                    CType(_Channels(currentChannel), DI145AnalogVoltageIn)._currentWrapCount = _currentWrapCount
+                                Else
+                                    CType(_Channels(currentChannel), DI145DigitalIn)._currentWrapCount = _currentWrapCount
                                 End If
 
                             Next

@@ -847,11 +847,10 @@ Namespace Devices
                                     ' Each pass of the head past the end bumps the shared wrap
                                     ' count. CalculateAvailableScans compares it with
                                     ' _previousWrapCount to tell a head one pass ahead from lost
-                                    ' data. Only the channel that wrote the last value gets the
-                                    ' new count.
+                                    ' data. Each channel takes the new count with its next value.
                                     _currentWrapCount += 1
-                                    CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._currentWrapCount = _currentWrapCount
                                 End If
+                                CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._currentWrapCount = _currentWrapCount
                             ElseIf TypeOf (_Channels(channelNumber)) Is Pribero.Channels.DI149DigitalIn Then
                                 ' DI149 8 bit digital inputs are not additive
                                 _DataBuffer(writeIndex) = ((DeviceBuffer(i + 1) And 14) Or ((DeviceBuffer(i) And 128) >> 7))
@@ -875,8 +874,8 @@ Namespace Devices
                                     ' Reset wrote index to zero to indicate head has wrapped-around
                                     writeIndex = 0
                                     _currentWrapCount += 1
-                                    CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._currentWrapCount = _currentWrapCount
                                 End If
+                                CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._currentWrapCount = _currentWrapCount
                             ElseIf TypeOf (_Channels(channelNumber)) Is DI149CounterIn Then
                                 ' This builds a 14-bit value: bits 1–7 of the second byte become
                                 ' bits 7–13, and bits 1–7 of the first byte become bits 0–6. E.g.
@@ -902,8 +901,8 @@ Namespace Devices
                                     ' Reset wrote index to zero to indicate head has wrapped-around
                                     writeIndex = 0
                                     _currentWrapCount += 1
-                                    CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._currentWrapCount = _currentWrapCount
                                 End If
+                                CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._currentWrapCount = _currentWrapCount
                             ElseIf TypeOf (_Channels(channelNumber)) Is DI149FrequencyIn Then
                                 _DataBuffer(writeIndex) = (((DeviceBuffer(i + 1) And 254) << 6) Or ((DeviceBuffer(i) >> 1) And 127))
                                 CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._channelBuffer(writeIndex \ _channelsEnabled) = _DataBuffer(writeIndex)
@@ -924,8 +923,8 @@ Namespace Devices
                                     ' Reset wrote index to zero to indicate head has wrapped-around
                                     writeIndex = 0
                                     _currentWrapCount += 1
-                                    CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._currentWrapCount = _currentWrapCount
                                 End If
+                                CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._currentWrapCount = _currentWrapCount
 
                             Else
                                 'unsupported channel type

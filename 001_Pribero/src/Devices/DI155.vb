@@ -169,7 +169,7 @@ Namespace Devices
                 ' Attempt to disconnect
                 _Connection.Disconnect()
 
-                If _Connection.IsConnected Then
+                If Not _Connection.IsConnected Then
                     Return StartResultCode.Success
                 Else
                     Return StartResultCode.GeneralFailure
@@ -764,8 +764,8 @@ Namespace Devices
                                 If v1 >= _DataBuffer.Length Then
                                     v1 = 0
                                     _currentWrapCount = _currentWrapCount + 1
-                                    CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._currentWrapCount = _currentWrapCount
                                 End If
+                                CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._currentWrapCount = _currentWrapCount
                             ElseIf TypeOf _Channels(sample) Is DI155DigitalIn Then
                                 ' If we are pointing to a digital channel
                                 _DataBuffer(v1) = CType(((nextbytes(i + 1) And 30) Or ((nextbytes(i) And 128) >> 7)), Short)
@@ -781,8 +781,8 @@ Namespace Devices
                                 If v1 >= _DataBuffer.Length Then
                                     v1 = 0
                                     _currentWrapCount = _currentWrapCount + 1
-                                    CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._currentWrapCount = _currentWrapCount
                                 End If
+                                CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._currentWrapCount = _currentWrapCount
                             ElseIf TypeOf _Channels(sample) Is DI155CounterIn Then
                                 _DataBuffer(v1) = CType(((nextbytes(i + 1) And 254) << 6) Or (CByte((nextbytes(i) >> 1)) And 127), Short)
                                 CType(_Channels(sample), DI155CounterIn)._channelBuffer(v1 \ _channelsEnabled) = _DataBuffer(v1)
@@ -797,8 +797,8 @@ Namespace Devices
                                 If v1 >= _DataBuffer.Length Then
                                     v1 = 0
                                     _currentWrapCount = _currentWrapCount + 1
-                                    CType(_Channels(sample), DI155CounterIn)._currentWrapCount = _currentWrapCount
                                 End If
+                                CType(_Channels(sample), DI155CounterIn)._currentWrapCount = _currentWrapCount
                             ElseIf TypeOf _Channels(sample) Is DI155FrequencyIn Then
                                 _DataBuffer(v1) = CType(((nextbytes(i + 1) And 254) << 6) Or (CByte((nextbytes(i) >> 1)) And 127), Short)
                                 CType(_Channels(sample), DI155FrequencyIn)._channelBuffer(v1 \ _channelsEnabled) = _DataBuffer(v1)
@@ -813,8 +813,8 @@ Namespace Devices
                                 If v1 >= _DataBuffer.Length Then
                                     v1 = 0
                                     _currentWrapCount = _currentWrapCount + 1
-                                    CType(_Channels(sample), DI155FrequencyIn)._currentWrapCount = _currentWrapCount
                                 End If
+                                CType(_Channels(sample), DI155FrequencyIn)._currentWrapCount = _currentWrapCount
                             End If
                         Next
                         _headIndex = v1
