@@ -29,7 +29,6 @@ Partial Public Class frmMainXL
     End Sub
 
     Private Sub cmdStart_Click(sender As Object, e As EventArgs) Handles cmdStart.Click
-        If WWB_BackgroundWorker.IsBusy Then Return
         wdqReadFile = New Wdq(FileName)
         StartCell = txtStartCell.Text
         RowsToFill = Val(txtRowsToFill.Text)
@@ -82,6 +81,7 @@ Partial Public Class frmMainXL
         lblWarning.Visible = False
         cmdStop.Visible = False
         xlProgressBar.Visible = False
+        cmdStart.Visible = backClicked
     End Sub
 
     Private Sub cmdStop_Click(sender As Object, e As EventArgs) Handles cmdStop.Click
@@ -96,10 +96,13 @@ Partial Public Class frmMainXL
     ' Ends the export and shows the options again; the next Start exports as the Back tab says.
     Private Sub cmdBack_Click(sender As Object, e As EventArgs) Handles cmdBack.Click
         backClicked = True
-        WWB_BackgroundWorker.CancelAsync()
         cmdBack.Visible = False
         tabExport.Enabled = True
-        cmdStart.Visible = True
+        If WWB_BackgroundWorker.IsBusy Then
+            WWB_BackgroundWorker.CancelAsync()
+        Else
+            cmdStart.Visible = True
+        End If
     End Sub
 
     Private Sub cmdBrowse_Click(sender As Object, e As EventArgs) Handles cmdBrowse.Click

@@ -7,8 +7,8 @@ Public Class AxWWB
     Inherits Control
     Implements ISupportInitialize
 
-    Private ReadOnly _cursor As New NumericUpDown With {.Maximum = Integer.MaxValue, .Location = New Point(60, 10)}
-    Private ReadOnly _marker As New NumericUpDown With {.Minimum = -1, .Maximum = Integer.MaxValue, .Value = -1, .Location = New Point(60, 40)}
+    Private ReadOnly _cursor As New NumericUpDown With {.Maximum = Integer.MaxValue, .Location = New Point(60, 10), .TabStop = False}
+    Private ReadOnly _marker As New NumericUpDown With {.Minimum = -1, .Maximum = Integer.MaxValue, .Value = -1, .Location = New Point(60, 40), .TabStop = False}
 
     Private _viewer As Form
 
