@@ -82,4 +82,69 @@ Public Class CursorTests
             Shows(program, name, {Header}.Concat(Scans(1, 3)).ToArray())
         End Using
     End Sub
+
+    <Fact>
+    Public Sub StopAndTheViewerEndingEndTheExport()
+        Using program As New Program(ExportTests.Recording())
+            program.MoveCursor(2)
+            Start(program, program.Form.rdCursor)
+            Dim name = Assert.Single(program.Sheets())
+            Shows(program, name, {Header}.Concat(Scans(2, 6)).ToArray())
+            program.Run(Sub() program.Form.cmdStop.PerformClick())
+            Assert.True(SpinWait.SpinUntil(Function() program.Run(Function() Not program.Form.lblWarning.Visible AndAlso Not program.Form.cmdStop.Visible AndAlso program.Form.cmdBack.Visible), 5000))
+            program.MoveCursor(10)
+            Thread.Sleep(1000)
+            Shows(program, name, {Header}.Concat(Scans(2, 6)).ToArray())
+
+            Back(program)
+            program.Run(Sub() program.Form.optBackOverwriteWS.Checked = True)
+            Start(program, program.Form.rdCursor)
+            Shows(program, name, {Header}.Concat(Scans(10, 14)).ToArray())
+            program.Run(Sub() program.Form.ProcessWWB.Kill())
+            Assert.True(SpinWait.SpinUntil(Function() Not Running(program), 5000))
+            program.MoveCursor(20)
+            Thread.Sleep(1000)
+            Shows(program, name, {Header}.Concat(Scans(10, 14)).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BackExportsAgainAsTheBackTabSays()
+        Using program As New Program(ExportTests.Recording())
+            program.Run(Sub()
+                            program.Form.rdEntireFile.Checked = True
+                            program.Form.chkRelativeTimeStamp.Checked = False
+                            program.Form.chkDateTime.Checked = False
+                            program.Form.chkTimeOnly.Checked = False
+                            program.Form.cmdStart.PerformClick()
+                        End Sub)
+            Dim first = Assert.Single(program.Sheets())
+            Dim book = first.Substring(0, first.IndexOf(" - "))
+            Dim whole = {Header}.Concat(Scans(0, 49)).ToArray()
+            Shows(program, first, whole)
+
+            Back(program)
+            program.Run(Sub() program.Form.cmdStart.PerformClick())
+            Assert.Equal({first, book & " - Sheet2"}, program.Sheets())
+            Shows(program, book & " - Sheet2", whole)
+
+            Back(program)
+            program.Run(Sub()
+                            program.Form.optBackNewWS.Checked = True
+                            program.Form.cmdStart.PerformClick()
+                        End Sub)
+            Dim another = Assert.Single(program.Sheets().Except({first, book & " - Sheet2"}))
+            Assert.False(another.StartsWith(book & " - "))
+            Shows(program, another, whole)
+
+            Back(program)
+            program.Run(Sub()
+                            program.Form.optBackOverwriteWS.Checked = True
+                            program.Form.txtStartCell.Text = "B2"
+                            program.Form.cmdStart.PerformClick()
+                        End Sub)
+            Assert.Equal(3, program.Sheets().Length)
+            Shows(program, another, {New String() {"", "", "", ""}}.Concat(whole.Select(Function(row) {""}.Concat(row).ToArray())).ToArray())
+        End Using
+    End Sub
 End Class

@@ -123,4 +123,32 @@ Public Class ExportTests
             Next
         End Using
     End Sub
+
+    <Fact>
+    Public Sub TheHighlightColourIsChosenInTheColourDialog()
+        Using program As New Program(Recording())
+            program.Run(Sub()
+                            program.Form.rdEntireFile.Checked = True
+                            program.Form.chkHighlightEM.Checked = True
+                            program.Form.ColorDialogEM.Color = Drawing.Color.FromArgb(0, 128, 255)
+                            program.Form.tabExport.SelectedTab = program.Form.tabEventMarkers
+                        End Sub)
+            Assert.True(program.Run(Function() program.Form.cmdSelectColor.Visible))
+            program.Form.BeginInvoke(Sub() program.Form.cmdSelectColor.PerformClick())
+            Dim dialog As Form = Nothing
+            Assert.True(Threading.SpinWait.SpinUntil(Function()
+                                                         dialog = program.Run(Function() Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f IsNot program.Form AndAlso f IsNot program.Viewer))
+                                                         Return dialog IsNot Nothing
+                                                     End Function, 10000))
+            program.Run(Sub() Controls(dialog).OfType(Of Button).First(Function(b) b.Text = "OK").PerformClick())
+            Assert.True(Threading.SpinWait.SpinUntil(Function() program.Run(Function() program.Form.cmdSelectColor.BackColor.ToArgb() = Drawing.Color.FromArgb(0, 128, 255).ToArgb()), 5000))
+            program.Run(Sub() program.Form.cmdStart.PerformClick())
+            Dim name = Assert.Single(program.Sheets())
+            Assert.Equal({"F5," & RGB(0, 128, 255), "F22," & RGB(0, 128, 255)}, program.Colors(name))
+        End Using
+    End Sub
+
+    Private Shared Function Controls(parent As Control) As IEnumerable(Of Control)
+        Return parent.Controls.Cast(Of Control).SelectMany(Function(c) {c}.Concat(Controls(c)))
+    End Function
 End Class
