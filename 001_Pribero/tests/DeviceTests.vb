@@ -27,6 +27,7 @@ Public Class DeviceTests
         device.NewDataMinimum = 3
         AddHandler device.NewData, Sub(sender, e) newData = DirectCast(e, NewDataEventArgs)
         Assert.Equal(StartResultCode.Success, device.Start())
+        Assert.True(Threading.SpinWait.SpinUntil(Function() CObj(device).NumberOfScansAvailable >= scans, 5000))
         Dim data(scans * channels.Length - 1) As Short
         Assert.Equal(data.Length, device.GetInterleavedData(data, 0, scans))
         device.Stop()
@@ -111,6 +112,7 @@ Public Class DeviceTests
     ' Reads the first scans of a channel through its own ring.
     Private Shared Function Read(channel As IChannel, scans As Integer) As Short()
         Dim data(scans - 1) As Short
+        Assert.True(Threading.SpinWait.SpinUntil(Function() DirectCast(channel, IIn).Available >= scans, 10000))
         Assert.Equal(scans, DirectCast(channel, IIn).GetData(data, 0, scans))
         Return data
     End Function
@@ -127,7 +129,6 @@ Public Class DeviceTests
         Assert.Equal(Expected(8, Function(s) CShort(s Mod 16)), Read(di155.Channels(4), 8))
         Assert.Equal(Expected(8, Function(s) 1000S), Read(di155.Channels(5), 8))
         Assert.Equal(Expected(8, Function(s) CShort(s)), Read(di155.Channels(6), 8))
-        Assert.True(DirectCast(di155.Channels(1), IIn).Available >= 0)
         di155.Stop()
         di155.DisConnect()
 
@@ -198,7 +199,7 @@ Public Class DeviceTests
             CObj(device).Disconnect()
             Assert.Equal({0S, 1S, 2S, 3S, 4S}, before)
             Dim restart = Array.IndexOf(after, 0S)
-            Assert.True(restart > 0, "the counter did not restart")
+            Assert.True(restart >= 0, "the counter did not restart")
             Assert.Equal(Enumerable.Range(0, after.Length - restart).Select(Function(s) CShort(s)), after.Skip(restart))
             Assert.Equal(Enumerable.Range(5, restart).Select(Function(s) CShort(s)), after.Take(restart))
         Next

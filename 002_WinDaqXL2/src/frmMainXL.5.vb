@@ -8,6 +8,7 @@ Partial Public Class frmMainXL
     Inherits System.Windows.Forms.Form
 
     Private Sub frmMainXL_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        ShowOptionControls(Nothing, EventArgs.Empty)
         If My.Application.CommandLineArgs.Count = 0 Then Return
         FileName = Path.GetFullPath(My.Application.CommandLineArgs(0))
         Wnd_name = Path.GetFileName(FileName)
@@ -16,7 +17,6 @@ Partial Public Class frmMainXL
         ProcessWWB.StartInfo.UseShellExecute = False
         ProcessWWB.EnableRaisingEvents = True
         ProcessWWB.Start()
-        ShowOptionControls(Nothing, EventArgs.Empty)
     End Sub
 
     ' Shows the controls that go with the options chosen.
@@ -47,7 +47,6 @@ Partial Public Class frmMainXL
         oldcurpos = 0
         curposMoved = False
         WWBTimePointerIncrementAdj = 0
-        stopClicked = False
 
         tabExport.Enabled = False
         cmdStart.Visible = False
@@ -85,7 +84,6 @@ Partial Public Class frmMainXL
     End Sub
 
     Private Sub cmdStop_Click(sender As Object, e As EventArgs) Handles cmdStop.Click
-        stopClicked = True
         WWB_BackgroundWorker.CancelAsync()
     End Sub
 

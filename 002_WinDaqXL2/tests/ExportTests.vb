@@ -113,9 +113,16 @@ Public Class ExportTests
                             f.chkTimeOnly.Checked = False
                             f.cmbEventMarkers.Text = "2"
                             f.chkExistingSheet.Checked = True
-                            f.txtExistingSheet.Text = existing
-                            f.cmdStart.PerformClick()
+                            f.tabExport.SelectedTab = f.tabWorksheet
                         End Sub)
+            ' Browse, and pick the workbook in the file dialog.
+            Dim dialog = OpenDialog(program, Sub() program.Form.cmdBrowse.PerformClick())
+            program.Run(Sub()
+                            Controls(dialog).OfType(Of ComboBox).First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = existing
+                            Controls(dialog).OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "Open").PerformClick()
+                        End Sub)
+            Assert.True(Threading.SpinWait.SpinUntil(Function() program.Run(Function() program.Form.txtExistingSheet.Text) = existing, 5000))
+            program.Run(Sub() program.Form.cmdStart.PerformClick())
             Dim rows = Cells(program.Sheet("Results - Sheet1"))
             Assert.Equal({"V", "degC", "Chn 2 Events"}, rows(0))
             For scan = 0 To 49
@@ -134,12 +141,7 @@ Public Class ExportTests
                             program.Form.tabExport.SelectedTab = program.Form.tabEventMarkers
                         End Sub)
             Assert.True(program.Run(Function() program.Form.cmdSelectColor.Visible))
-            program.Form.BeginInvoke(Sub() program.Form.cmdSelectColor.PerformClick())
-            Dim dialog As Form = Nothing
-            Assert.True(Threading.SpinWait.SpinUntil(Function()
-                                                         dialog = program.Run(Function() Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f IsNot program.Form AndAlso f IsNot program.Viewer))
-                                                         Return dialog IsNot Nothing
-                                                     End Function, 10000))
+            Dim dialog = OpenDialog(program, Sub() program.Form.cmdSelectColor.PerformClick())
             program.Run(Sub() Controls(dialog).OfType(Of Button).First(Function(b) b.Text = "OK").PerformClick())
             Assert.True(Threading.SpinWait.SpinUntil(Function() program.Run(Function() program.Form.cmdSelectColor.BackColor.ToArgb() = Drawing.Color.FromArgb(0, 128, 255).ToArgb()), 5000))
             program.Run(Sub() program.Form.cmdStart.PerformClick())
@@ -147,6 +149,17 @@ Public Class ExportTests
             Assert.Equal({"F5," & RGB(0, 128, 255), "F22," & RGB(0, 128, 255)}, program.Colors(name))
         End Using
     End Sub
+
+    ' Clicks a button that shows a dialog, and returns the dialog's window once it is open.
+    Private Shared Function OpenDialog(program As Program, click As Action) As Form
+        program.Form.BeginInvoke(click)
+        Dim dialog As Form = Nothing
+        Assert.True(Threading.SpinWait.SpinUntil(Function()
+                                                     dialog = program.Run(Function() Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f IsNot program.Form AndAlso f IsNot program.Viewer))
+                                                     Return dialog IsNot Nothing
+                                                 End Function, 10000))
+        Return dialog
+    End Function
 
     Private Shared Function Controls(parent As Control) As IEnumerable(Of Control)
         Return parent.Controls.Cast(Of Control).SelectMany(Function(c) {c}.Concat(Controls(c)))
