@@ -10,8 +10,7 @@ Public Class StandIns
     Private ReadOnly _ends As New List(Of String)
 
     Public Sub New()
-        Registry.LocalMachine.DeleteSubKeyTree("SYSTEM\CurrentControlSet\Services\usbser\Enum", False)
-        Registry.LocalMachine.DeleteSubKeyTree("SYSTEM\CurrentControlSet\Services\FTSER2K\Enum", False)
+        Detach()
         Attach("DI-145 SN000145 COM41")
         Attach("DI-149 SN000149 COM42")
         Attach("DI-155 SN000155 COM43 --gaps 5")
@@ -35,10 +34,16 @@ Public Class StandIns
         Return File.ReadAllText(port & ".log")
     End Function
 
+    Private Shared Sub Detach()
+        Registry.LocalMachine.DeleteSubKeyTree("SYSTEM\CurrentControlSet\Services\usbser\Enum", False)
+        Registry.LocalMachine.DeleteSubKeyTree("SYSTEM\CurrentControlSet\Services\FTSER2K\Enum", False)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each id In _ends
             Process.Start("kill", id).WaitForExit()
         Next
+        Detach()
     End Sub
 End Class
 
