@@ -37,7 +37,7 @@ Public Class Workbooks
 End Class
 
 Public Class Workbook
-    Public ReadOnly Property Name As String
+    Friend ReadOnly Name As String
     Public ReadOnly Property Worksheets As Sheets
 
     Friend Sub New(name As String)
@@ -55,17 +55,10 @@ Public Class Sheets
         _book = book
     End Sub
 
-    ' By position from 1, or by name.
+    ' By position from 1.
     Default Public ReadOnly Property Item(index As Object) As Object
         Get
-            If TypeOf index Is String Then Return _sheets.First(Function(s) s.Name = CStr(index))
             Return _sheets(CInt(index) - 1)
-        End Get
-    End Property
-
-    Public ReadOnly Property Count As Integer
-        Get
-            Return _sheets.Count
         End Get
     End Property
 
@@ -266,12 +259,7 @@ Public Class Range
     End Function
 
     ' A 2-D array fills the block from its top left; a single value fills every cell.
-    Public Property Value As Object
-        Get
-            Dim v As Object = Nothing
-            _sheet.Values.TryGetValue(Worksheet.Key(_top, _left), v)
-            Return v
-        End Get
+    Public WriteOnly Property Value As Object
         Set(v As Object)
             Dim grid = TryCast(v, Array)
             For row = 0 To _rows - 1

@@ -82,15 +82,15 @@ End Class
 
 Public Class WdqHeader
 	Public Property Channels As Short
-	Public Property Length As Short
+	Friend Property Length As Short
 	Public Property _DataSize As Integer
 	Public Property SampleRate As Double
 	Public Property TimeStarted As DateTime
 End Class
 
 Public Class WdqChannel
-	Public Property Slope As Double
-	Public Property Intercept As Double
+	Friend Property Slope As Double
+	Friend Property Intercept As Double
 	Public Property Units As String
 	Public Property Annotation As String
 End Class
