@@ -44,10 +44,8 @@ Public Class Wdq
 		_stream.Position = Header.Length + CLng(Header._DataSize)
 		Marks = New WdqMark(_reader.ReadInt32() - 1) {}
 		For i As Integer = 0 To Marks.Length - 1
-			Marks(i) = New WdqMark With {.Sample = _reader.ReadInt32(), .Slope = CType(_reader.ReadByte(), MarkSlope)}
-			Dim seconds As Long = _reader.ReadInt64()
-			Marks(i).Timestamp = If(seconds = 0, New DateTime(1970, 1, 1), Epoch.AddSeconds(seconds))
-			Marks(i).Comment = ReadText()
+			Marks(i) = New WdqMark With {.Sample = _reader.ReadInt32(), .Slope = CType(_reader.ReadByte(), MarkSlope),
+				.Timestamp = Epoch.AddSeconds(_reader.ReadInt64()), .Comment = ReadText()}
 		Next
 		For k As Integer = 0 To Header.Channels - 1
 			Channels(k).Annotation = ReadText()
