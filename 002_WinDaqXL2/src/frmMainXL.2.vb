@@ -205,7 +205,7 @@ WorksheetName:
         If (scdif < 2) Then
             StartCell = "A1"
         End If
-        sci = Val(Microsoft.VisualBasic.Right(StartCell, scdif - Len(scs)))
+        sci = Val(Microsoft.VisualBasic.Right(StartCell, Len(StartCell) - Len(scs)))
         ' The start row is limited to 1 through 100. For example, "C5" gives scs "C", sci 5 and
         ' tempScs "C5".
         If (sci < 1) Or (sci > 100) Then

@@ -9,6 +9,7 @@ Partial Public Class frmMainXL
 
     Private Sub frmMainXL_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ShowOptionControls(Nothing, EventArgs.Empty)
+        ColorDialogEM.Color = cmdSelectColor.BackColor
         If My.Application.CommandLineArgs.Count = 0 Then Return
         FileName = Path.GetFullPath(My.Application.CommandLineArgs(0))
         Wnd_name = Path.GetFileName(FileName)

@@ -69,6 +69,22 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub EntireFileWithAnEmptyStartCellStartsAtA1()
+        Using program As New Program(Recording())
+            program.Run(Sub()
+                            program.Form.rdEntireFile.Checked = True
+                            program.Form.txtStartCell.Text = ""
+                            program.Form.cmdStart.PerformClick()
+                        End Sub)
+            Dim rows = Cells(program.Sheet(Assert.Single(program.Sheets())))
+            Assert.Equal(1 + 50, rows.Length)
+            Assert.Equal("Relative Time", rows(0)(0))
+            Assert.Equal((49 * 0.01).ToString("0.000000"), rows(50)(0))
+            Assert.True(program.Run(Function() program.Form.Visible AndAlso program.Form.cmdBack.Visible))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub EntireFileWithEventMarkersOfAllChannelsCommentsHighlightAndLocalTime()
         Using program As New Program(Recording())
             program.Run(Sub()
@@ -147,6 +163,19 @@ Public Class ExportTests
             program.Run(Sub() program.Form.cmdStart.PerformClick())
             Dim name = Assert.Single(program.Sheets())
             Assert.Equal({"F5," & RGB(0, 128, 255), "F22," & RGB(0, 128, 255)}, program.Colors(name))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HighlightWithNoColourChosenPaintsTheYellowTheButtonShows()
+        Using program As New Program(Recording())
+            program.Run(Sub()
+                            program.Form.rdEntireFile.Checked = True
+                            program.Form.chkHighlightEM.Checked = True
+                            program.Form.cmdStart.PerformClick()
+                        End Sub)
+            Dim name = Assert.Single(program.Sheets())
+            Assert.Equal({"F5," & RGB(255, 255, 0), "F22," & RGB(255, 255, 0)}, program.Colors(name))
         End Using
     End Sub
 
