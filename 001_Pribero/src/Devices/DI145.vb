@@ -724,7 +724,7 @@ Public Class DI145
                                     CType(_Channels(_scanList(channelOffset).Number), DI145AnalogVoltageIn)._channelBuffer(scanListOffset) = _DataBuffer(bufferIndex)
                                     'Increment local pointer for indexing occurs at next point
 
-                                    scanListOffset += 1
+                                    scanListOffset = (scanListOffset + 1) Mod 1000000
                                     'Increment headIndexes only is required to prevent overwrite of data
                                     CType(_Channels(_scanList(channelOffset).Number), DI145AnalogVoltageIn)._headIndex = scanListOffset
                                     'Check for overwrite
@@ -747,7 +747,7 @@ Public Class DI145
 
                                     CType(_Channels(_scanList(channelOffset).Number), DI145DigitalIn)._channelBuffer(scanListOffset) = _DataBuffer(bufferIndex)
                                     'Increment local pointer for indexing occurs at next point
-                                    scanListOffset += 1
+                                    scanListOffset = (scanListOffset + 1) Mod 1000000
                                     'Increment headIndexes only is required to prevent overwrite of data
                                     CType(_Channels(_scanList(channelOffset).Number), DI145DigitalIn)._headIndex = scanListOffset
                                     'Check for overwrite
@@ -770,11 +770,11 @@ Public Class DI145
                                     bufferIndex = 0
                                     _currentWrapCount += 1
                                 End If
-                                ' Each channel takes the new count with its next value
+                                ' A channel takes the new count as its own head wraps
                                 If TypeOf (_Channels(currentChannel)) Is DI145AnalogVoltageIn Then
-                                    CType(_Channels(currentChannel), DI145AnalogVoltageIn)._currentWrapCount = _currentWrapCount
+                                    CType(_Channels(currentChannel), DI145AnalogVoltageIn)._currentWrapCount = _currentWrapCount + If(bufferIndex > 0 AndAlso scanListOffset = 0, 1, 0)
                                 Else
-                                    CType(_Channels(currentChannel), DI145DigitalIn)._currentWrapCount = _currentWrapCount
+                                    CType(_Channels(currentChannel), DI145DigitalIn)._currentWrapCount = _currentWrapCount + If(bufferIndex > 0 AndAlso scanListOffset = 0, 1, 0)
                                 End If
 
                             Next

@@ -827,7 +827,7 @@ Namespace Devices
                                 CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._channelBuffer(writeIndex \ _channelsEnabled) = _DataBuffer(writeIndex)
                                 ' After copying the value into the channel's buffer, reset the channel's pointers and manage potential wrap situations 
                                 ' Equate local head index to the current chanel index, which will wrap back to the origion of the channel's buffer
-                                CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._headIndex = writeIndex \ _channelsEnabled + 1
+                                CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._headIndex = (writeIndex \ _channelsEnabled + 1) Mod 1000000
                                 ' If head index = tail index step advance the tail which brings resulting in tail following the head
                                 If CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._tailIndex = CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._headIndex Then
                                     ' When the channel head reaches its tail, the tail is pushed
@@ -847,10 +847,10 @@ Namespace Devices
                                     ' Each pass of the head past the end bumps the shared wrap
                                     ' count. CalculateAvailableScans compares it with
                                     ' _previousWrapCount to tell a head one pass ahead from lost
-                                    ' data. Each channel takes the new count with its next value.
+                                    ' data. A channel takes the new count as its own head wraps.
                                     _currentWrapCount += 1
                                 End If
-                                CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._currentWrapCount = _currentWrapCount
+                                CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._currentWrapCount = _currentWrapCount + If(writeIndex > 0 AndAlso CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._headIndex = 0, 1, 0)
                             ElseIf TypeOf (_Channels(channelNumber)) Is Pribero.Channels.DI149DigitalIn Then
                                 ' DI149 8 bit digital inputs are not additive
                                 _DataBuffer(writeIndex) = ((DeviceBuffer(i + 1) And 14) Or ((DeviceBuffer(i) And 128) >> 7))
@@ -860,7 +860,7 @@ Namespace Devices
                                 ' scan 2.
                                 CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._channelBuffer(writeIndex \ _channelsEnabled) = _DataBuffer(writeIndex)
                                 ' The channel head points one past the scan just written.
-                                CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._headIndex = writeIndex \ _channelsEnabled + 1
+                                CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._headIndex = (writeIndex \ _channelsEnabled + 1) Mod 1000000
                                 ' If head index = tail index step advance the tail which brings resulting in tail following the head
                                 If CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._tailIndex = CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._headIndex Then
                                     CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._tailIndex += 1
@@ -875,7 +875,7 @@ Namespace Devices
                                     writeIndex = 0
                                     _currentWrapCount += 1
                                 End If
-                                CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._currentWrapCount = _currentWrapCount
+                                CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._currentWrapCount = _currentWrapCount + If(writeIndex > 0 AndAlso CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._headIndex = 0, 1, 0)
                             ElseIf TypeOf (_Channels(channelNumber)) Is DI149CounterIn Then
                                 ' This builds a 14-bit value: bits 1–7 of the second byte become
                                 ' bits 7–13, and bits 1–7 of the first byte become bits 0–6. E.g.
@@ -884,9 +884,8 @@ Namespace Devices
                                 ' match.
                                 _DataBuffer(writeIndex) = (((DeviceBuffer(i + 1) And 254) << 6) Or ((DeviceBuffer(i) >> 1) And 127))
                                 CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._channelBuffer(writeIndex \ _channelsEnabled) = _DataBuffer(writeIndex)
-                                ' Set the head index to point at the _DataBuffer.Length + 1 element
-                                ' This element will be rolled over to zero but not push the hardware head forward
-                                CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._headIndex = writeIndex \ _channelsEnabled + 1
+                                ' The channel head points one past the scan just written, back to 0 at the ring's end
+                                CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._headIndex = (writeIndex \ _channelsEnabled + 1) Mod 1000000
                                 ' If head index = tail index step advance the tail which brings resulting in tail following the head
                                 If CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._tailIndex = CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._headIndex Then
                                     CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._tailIndex += 1
@@ -902,13 +901,12 @@ Namespace Devices
                                     writeIndex = 0
                                     _currentWrapCount += 1
                                 End If
-                                CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._currentWrapCount = _currentWrapCount
+                                CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._currentWrapCount = _currentWrapCount + If(writeIndex > 0 AndAlso CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._headIndex = 0, 1, 0)
                             ElseIf TypeOf (_Channels(channelNumber)) Is DI149FrequencyIn Then
                                 _DataBuffer(writeIndex) = (((DeviceBuffer(i + 1) And 254) << 6) Or ((DeviceBuffer(i) >> 1) And 127))
                                 CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._channelBuffer(writeIndex \ _channelsEnabled) = _DataBuffer(writeIndex)
-                                ' Set the head index to point at the _DataBuffer.Length + 1 element
-                                ' This element will be rolled over to zero but not push the hardware head forward
-                                CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._headIndex = writeIndex \ _channelsEnabled + 1
+                                ' The channel head points one past the scan just written, back to 0 at the ring's end
+                                CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._headIndex = (writeIndex \ _channelsEnabled + 1) Mod 1000000
                                 ' If head index = tail index step advance the tail which brings resulting in tail following the head
                                 If CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._tailIndex = CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._headIndex Then
                                     CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._tailIndex += 1
@@ -924,7 +922,7 @@ Namespace Devices
                                     writeIndex = 0
                                     _currentWrapCount += 1
                                 End If
-                                CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._currentWrapCount = _currentWrapCount
+                                CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._currentWrapCount = _currentWrapCount + If(writeIndex > 0 AndAlso CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._headIndex = 0, 1, 0)
 
                             Else
                                 'unsupported channel type

@@ -748,7 +748,7 @@ Namespace Devices
                                 ' _channelsEnabled, and the channel head is left one past the scan
                                 ' just written.
                                 CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._channelBuffer(v1 \ _channelsEnabled) = _DataBuffer(v1)
-                                CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._headIndex = (v1 \ _channelsEnabled) + 1
+                                CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._headIndex = ((v1 \ _channelsEnabled) + 1) Mod 1000000
                                 ' When the channel head reaches its tail, the tail is pushed one
                                 ' place ahead, dropping the oldest sample.
                                 If CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._tailIndex = CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._headIndex Then
@@ -765,12 +765,12 @@ Namespace Devices
                                     v1 = 0
                                     _currentWrapCount = _currentWrapCount + 1
                                 End If
-                                CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._currentWrapCount = _currentWrapCount
+                                CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._currentWrapCount = _currentWrapCount + If(v1 > 0 AndAlso CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._headIndex = 0, 1, 0)
                             ElseIf TypeOf _Channels(sample) Is DI155DigitalIn Then
                                 ' If we are pointing to a digital channel
                                 _DataBuffer(v1) = CType(((nextbytes(i + 1) And 30) Or ((nextbytes(i) And 128) >> 7)), Short)
                                 CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._channelBuffer(v1 \ _channelsEnabled) = _DataBuffer(v1)
-                                CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._headIndex = (v1 \ _channelsEnabled) + 1
+                                CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._headIndex = ((v1 \ _channelsEnabled) + 1) Mod 1000000
                                 If CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._tailIndex = CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._headIndex Then
                                     CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._tailIndex += 1
                                     If CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._tailIndex >= _DataBuffer.Length Then
@@ -782,11 +782,11 @@ Namespace Devices
                                     v1 = 0
                                     _currentWrapCount = _currentWrapCount + 1
                                 End If
-                                CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._currentWrapCount = _currentWrapCount
+                                CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._currentWrapCount = _currentWrapCount + If(v1 > 0 AndAlso CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._headIndex = 0, 1, 0)
                             ElseIf TypeOf _Channels(sample) Is DI155CounterIn Then
                                 _DataBuffer(v1) = CType(((nextbytes(i + 1) And 254) << 6) Or (CByte((nextbytes(i) >> 1)) And 127), Short)
                                 CType(_Channels(sample), DI155CounterIn)._channelBuffer(v1 \ _channelsEnabled) = _DataBuffer(v1)
-                                CType(_Channels(sample), DI155CounterIn)._headIndex = (v1 \ _channelsEnabled) + 1
+                                CType(_Channels(sample), DI155CounterIn)._headIndex = ((v1 \ _channelsEnabled) + 1) Mod 1000000
                                 If CType(_Channels(sample), DI155CounterIn)._tailIndex = CType(_Channels(sample), DI155CounterIn)._headIndex Then
                                     CType(_Channels(sample), DI155CounterIn)._tailIndex += 1
                                     If CType(_Channels(sample), DI155CounterIn)._tailIndex >= _DataBuffer.Length Then
@@ -798,11 +798,11 @@ Namespace Devices
                                     v1 = 0
                                     _currentWrapCount = _currentWrapCount + 1
                                 End If
-                                CType(_Channels(sample), DI155CounterIn)._currentWrapCount = _currentWrapCount
+                                CType(_Channels(sample), DI155CounterIn)._currentWrapCount = _currentWrapCount + If(v1 > 0 AndAlso CType(_Channels(sample), DI155CounterIn)._headIndex = 0, 1, 0)
                             ElseIf TypeOf _Channels(sample) Is DI155FrequencyIn Then
                                 _DataBuffer(v1) = CType(((nextbytes(i + 1) And 254) << 6) Or (CByte((nextbytes(i) >> 1)) And 127), Short)
                                 CType(_Channels(sample), DI155FrequencyIn)._channelBuffer(v1 \ _channelsEnabled) = _DataBuffer(v1)
-                                CType(_Channels(sample), DI155FrequencyIn)._headIndex = (v1 \ _channelsEnabled) + 1
+                                CType(_Channels(sample), DI155FrequencyIn)._headIndex = ((v1 \ _channelsEnabled) + 1) Mod 1000000
                                 If CType(_Channels(sample), DI155FrequencyIn)._tailIndex = CType(_Channels(sample), DI155FrequencyIn)._headIndex Then
                                     CType(_Channels(sample), DI155FrequencyIn)._tailIndex += 1
                                     If CType(_Channels(sample), DI155FrequencyIn)._tailIndex >= _DataBuffer.Length Then
@@ -814,7 +814,7 @@ Namespace Devices
                                     v1 = 0
                                     _currentWrapCount = _currentWrapCount + 1
                                 End If
-                                CType(_Channels(sample), DI155FrequencyIn)._currentWrapCount = _currentWrapCount
+                                CType(_Channels(sample), DI155FrequencyIn)._currentWrapCount = _currentWrapCount + If(v1 > 0 AndAlso CType(_Channels(sample), DI155FrequencyIn)._headIndex = 0, 1, 0)
                             End If
                         Next
                         _headIndex = v1
