@@ -46,11 +46,14 @@ Partial Public Class frmMainXL
                     streamReader.Close()
                     streamReader = Nothing
                 Catch ex
-                    'open existing excel file
-                    xlsApp = GetObject(, "Excel.Application")
-                    xlsWB = GetObject(txtExistingSheet.Text)
-                    xlsSheet = xlsWB.Worksheets(1)
-                    GoTo WorksheetName
+                    'open existing excel file; when Excel does not hold it, it is opened below
+                    Try
+                        xlsApp = GetObject(, "Excel.Application")
+                        xlsWB = GetObject(txtExistingSheet.Text)
+                        xlsSheet = xlsWB.Worksheets(1)
+                        GoTo WorksheetName
+                    Catch
+                    End Try
                 End Try
                 'establish new xls handles, open/attach to existing spreadsheet
                 Try
@@ -181,6 +184,10 @@ WorksheetName:
         If chkTimeOnly.Checked = True Then
             extraColumns = extraColumns + 1
         End If
+        ' Without the units row, the column titles take a row of their own.
+        If chkEU.Checked = False And extraColumns > 0 Then
+            extraRows = extraRows + 1
+        End If
 
 
         'get the first column letter, convert to number
@@ -217,12 +224,14 @@ WorksheetName:
         If Len(scs) = 1 Then
             'column from 'scs' to number of channels in .wwb file
             rwdif = (Asc(scs) - 65) + maxc + extraColumns
-            If rwdif >= 26 Then
+            ' rwdif is the last column's number from 1; past Z the letters are its quotient and
+            ' remainder from 0, so 27 is AA.
+            If rwdif > 26 Then
                 Dim tempQ As Double
-                tempQ = rwdif / 26
+                tempQ = (rwdif - 1) / 26
+                scolrem = (rwdif - 1) Mod 26
                 rwdif = Int(tempQ)
-                scolrem = rwdif Mod 26
-                RangeStr = tempScs + ":" + Convert.ToChar(65 + scolrem - 1) + Convert.ToChar(Asc(scs) + rwdif - 1) +
+                RangeStr = tempScs + ":" + Convert.ToChar(65 + rwdif - 1) + Convert.ToChar(65 + scolrem) +
                     LTrim(Str(maxr + sci + extraRows))
             Else
                 ' For example, with start "B3", 4 channels and 2 extra columns, the end column is
@@ -232,12 +241,12 @@ WorksheetName:
             End If
         Else
             rwdif = (Asc(Microsoft.VisualBasic.Right(scs, 1)) - 65) + maxc + extraColumns
-            If rwdif >= 26 Then
+            If rwdif > 26 Then
                 Dim tempQ As Double
-                tempQ = rwdif / 26
+                tempQ = (rwdif - 1) / 26
+                scolrem = (rwdif - 1) Mod 26
                 rwdif = Int(tempQ)
-                scolrem = rwdif Mod 26
-                RangeStr = tempScs + ":" + Convert.ToChar(Asc(Microsoft.VisualBasic.Left(scs, 1)) + 1) + Convert.ToChar(65 + scolrem - 1) +
+                RangeStr = tempScs + ":" + Convert.ToChar(Asc(Microsoft.VisualBasic.Left(scs, 1)) + rwdif) + Convert.ToChar(65 + scolrem) +
                     LTrim(Str(maxr + sci + extraRows))
             Else
                 RangeStr = tempScs + ":" + Convert.ToChar(Asc(Microsoft.VisualBasic.Left(scs, 1))) + Convert.ToChar(Asc(Microsoft.VisualBasic.Right(scs, 1)) +
@@ -295,9 +304,9 @@ WorksheetName:
             Row = Row + 1
             chn = 0
         End If
-        ' The column titles share the last header row with the units. Their order must match the
-        ' extraColumns count: relative time, date, time stamp, units per channel, event comments,
-        ' then event columns.
+        ' The column titles share the last header row with the units, or have it to themselves
+        ' without them. Their order must match the extraColumns count: relative time, date, time
+        ' stamp, units per channel, event comments, then event columns.
         If (chkRelativeTimeStamp.Checked = True) Then
             tempHeaderArray(Row, col2 - 1) = "Relative Time"
             col2 = col2 + 1
@@ -320,6 +329,8 @@ WorksheetName:
                 tempHeaderArray(Row, col2 - 1) = wdqReadFile.Channels(chn).Units
                 col2 = col2 + 1
             Next
+        Else
+            col2 = col2 + maxc
         End If
         If (chkEventMarker.Checked = True) Then
             tempHeaderArray(Row, col2 - 1) = "Event Marker Comments"

@@ -52,8 +52,8 @@ Partial Public Class frmMainXL
         If (numSamples / wdqReadFile.Header.Channels) > numRowsLimit Then ' проверка файла на превышение лимита
             MsgBox("Warning! File Size is greater than row limit in Excel.  Data import will stop at worksheet row limit. The row limit for your version of Excel is " & numRowsLimit & "." & vbNewLine & vbNewLine & "To export the entire file as a .csv file for Excel, in WWB go to File - Save As.", MsgBoxStyle.OkOnly, "WWB Export Error")
             ' The header rows take part of the sheet's limit, so only the remaining rows are used
-            ' for data.
-            numRows = numRowsLimit - bytes 'кол-во строк с данными, которое можно загрузить в ёкс
+            ' for data. numRows is the last data row's index, as below.
+            numRows = numRowsLimit - bytes - 1 'кол-во строк с данными, которое можно загрузить в ёкс
             ' ReDim without Preserve clears the array, so the header rows must be copied back in
             ' after this line.
             ReDim tempArray(numRowsLimit, (maxc + extraColumns - 1))
@@ -78,15 +78,17 @@ Partial Public Class frmMainXL
         If (numSamples / wdqReadFile.Header.Channels) > numRowsLimit Then ' проверка файла на превышение лимита
             Try
                 'numRows по умолчанию хранится в [количество отсчётов на канал]. Здесь в методе readEU мы явно указываем количество отсчётов для считывания. То есть в строку задаём количество отсчётов на канал (numRows), умноженным на количество каналов
-                wdqReadFile.ReadEu(dt1, numRows * wdqReadFile.Header.Channels) 'читаем из файла numRows * количество каналов
+                wdqReadFile.ReadEu(dt1, (numRows + 1) * wdqReadFile.Header.Channels) 'читаем из файла numRows * количество каналов
             Catch ex As Exception
                 MsgBox("Error #103, Cannot read entire file. " & ex.Message, MsgBoxStyle.OkOnly, "WWB Export Error")
+                Exit Sub
             End Try
         Else
             Try
                 wdqReadFile.ReadEu(dt1, numSamples)
             Catch ex As Exception
                 MsgBox("Error #103, Cannot read entire file. " & ex.Message, MsgBoxStyle.OkOnly, "WWB Export Error")
+                Exit Sub
             End Try
         End If
 

@@ -134,12 +134,14 @@ Partial Public Class frmMainXL
                     wdqReadFile.ReadEu(dt1, CType(maxr * maxc, UInteger))
                 Catch
                     ' A failed read is retried once from the same position. A second failure is
-                    ' swallowed and dt1 keeps what it holds.
+                    ' reported, and the worksheet keeps what it shows.
                     Try
                         Array.Clear(dt1, 0, (UBound(dt1) - 1))
                         wdqReadFile.Seek(curpos * wdqReadFile.Header.Channels, SeekOrigin.Begin) 'Start at the last view point
                         wdqReadFile.ReadEu(dt1, CType(maxr * maxc, UInteger))
                     Catch
+                        MessageBox.Show("Error #105, Invalid cursor position, no data available.", "WWB Export Error", MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1, MessageBoxOptions.ServiceNotification)
+                        Exit Sub
                     End Try
 
                 End Try

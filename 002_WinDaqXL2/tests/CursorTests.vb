@@ -83,6 +83,57 @@ Public Class CursorTests
         End Using
     End Sub
 
+    ' A row of the block from a start column: blank columns before it, then the cells.
+    Private Shared Function From(blanks As Integer, ParamArray cells() As String) As String()
+        Return Enumerable.Repeat("", blanks).Concat(cells).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub BlocksPastColumnZAreClearedToTheirLastColumnAndNoFurther()
+        Using program As New Program(ExportTests.Recording())
+            ' AY1 to BC: the two channels, the comments and an event column a channel.
+            program.MoveCursor(6)
+            program.Run(Sub()
+                            program.Form.txtStartCell.Text = "AY1"
+                            program.Form.chkEventMarker.Checked = True
+                            program.Form.optEMAll.Checked = True
+                        End Sub)
+            Start(program, program.Form.rdCursor, "5", "Before")
+            Dim name = Assert.Single(program.Sheets())
+            Dim titles = From(50, "V", "degC", "Event Marker Comments", "Chn 1 Events", "Chn 2 Events")
+            Shows(program, name, {titles}.Concat(Enumerable.Range(1, 5).Select(
+                  Function(s) From(50, ExportTests.Values(s)).Concat({"", If(s = 3, "+", ""), If(s = 4, "-", "")}).ToArray())).ToArray())
+            program.MoveCursor(2)
+            Shows(program, name, titles)
+
+            ' Y1 to AC; a cell of the user's beside the block stays.
+            Back(program)
+            program.Run(Sub() program.Form.optBackOverwriteWS.Checked = True)
+            program.MoveCursor(6)
+            program.Run(Sub() program.Form.txtStartCell.Text = "Y1")
+            Start(program, program.Form.rdCursor, "5", "Before")
+            Shows(program, name, {From(24, titles.Skip(50).ToArray())}.Concat(Enumerable.Range(1, 5).Select(
+                  Function(s) From(24, ExportTests.Values(s)).Concat({"", If(s = 3, "+", ""), If(s = 4, "-", "")}).ToArray())).ToArray())
+            program.Run(Sub() program.Form.WdqRange.Cells(3, 6).Value = "kept")
+            program.MoveCursor(2)
+            Shows(program, name, From(24, titles.Skip(50).ToArray()).Concat({""}).ToArray(), From(30), From(29, "kept"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TooFewDataPointsAfterTheCursorAreReportedAndTheSheetKept()
+        Using program As New Program(ExportTests.Recording())
+            program.MoveCursor(10)
+            Start(program, program.Form.rdCursor)
+            Dim name = Assert.Single(program.Sheets())
+            Shows(program, name, {Header}.Concat(Scans(10, 14)).ToArray())
+            Dim dialog = ExportTests.OpenDialog(program, Sub() program.MoveCursor(47))
+            Assert.Equal("WWB Export Error", program.Run(Function() dialog.Text))
+            program.Run(Sub() ExportTests.Controls(dialog).OfType(Of Button).First(Function(b) b.Text = "OK").PerformClick())
+            Shows(program, name, {Header}.Concat(Scans(10, 14)).ToArray())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub StopAndTheViewerEndingEndTheExport()
         Using program As New Program(ExportTests.Recording())

@@ -85,6 +85,21 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub EntireFileWithoutUnitsStillTitlesTheTimeColumns()
+        Using program As New Program(Recording())
+            program.Run(Sub()
+                            program.Form.rdEntireFile.Checked = True
+                            program.Form.chkEU.Checked = False
+                            program.Form.cmdStart.PerformClick()
+                        End Sub)
+            Dim rows = Cells(program.Sheet(Assert.Single(program.Sheets())))
+            Assert.Equal(1 + 50, rows.Length)
+            Assert.Equal({"Relative Time", "Date", "Time Stamp UTC", "", "", "Chn 1 Events"}, rows(0))
+            Assert.Equal(Values(0), rows(1).Skip(3).Take(2))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub EntireFileWithEventMarkersOfAllChannelsCommentsHighlightAndLocalTime()
         Using program As New Program(Recording())
             program.Run(Sub()
@@ -148,6 +163,22 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub AnExistingWorkbookLockedByAnotherProgramIsOpenedWhenExcelDoesNotHoldIt()
+        Using program As New Program(Recording())
+            Dim existing = Path.Combine(program.Folder, "Locked.xlsx")
+            Using File.Open(existing, FileMode.Create, FileAccess.ReadWrite, FileShare.None)
+                program.Run(Sub()
+                                program.Form.rdEntireFile.Checked = True
+                                program.Form.chkExistingSheet.Checked = True
+                                program.Form.txtExistingSheet.Text = existing
+                                program.Form.cmdStart.PerformClick()
+                            End Sub)
+            End Using
+            Assert.Equal(1 + 50, program.Sheet("Locked - Sheet1").Length)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TheHighlightColourIsChosenInTheColourDialog()
         Using program As New Program(Recording())
             program.Run(Sub()
@@ -180,7 +211,7 @@ Public Class ExportTests
     End Sub
 
     ' Clicks a button that shows a dialog, and returns the dialog's window once it is open.
-    Private Shared Function OpenDialog(program As Program, click As Action) As Form
+    Friend Shared Function OpenDialog(program As Program, click As Action) As Form
         program.Form.BeginInvoke(click)
         Dim dialog As Form = Nothing
         Assert.True(Threading.SpinWait.SpinUntil(Function()
@@ -190,7 +221,7 @@ Public Class ExportTests
         Return dialog
     End Function
 
-    Private Shared Function Controls(parent As Control) As IEnumerable(Of Control)
+    Friend Shared Function Controls(parent As Control) As IEnumerable(Of Control)
         Return parent.Controls.Cast(Of Control).SelectMany(Function(c) {c}.Concat(Controls(c)))
     End Function
 End Class
