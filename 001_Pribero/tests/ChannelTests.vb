@@ -36,9 +36,9 @@ Public Class ChannelTests
         di145.Channels(3).Enabled = True
         di145.Channels(4).SampleRate = 7
         Assert.Equal(Reachable(7, 2, 75), di145.Channels(3).SampleRate, 6)
-        ' The digital input keeps its own request; it paces over all five inputs.
+        ' The digital input reports the request made through it; it paces over all five inputs.
         di145.Channels(4).Enabled = True
-        Assert.Equal(Reachable(100, 1, 75 * 3), di145.Channels(4).SampleRate, 6)
+        Assert.Equal(Reachable(7, 1, 75 * 3), di145.Channels(4).SampleRate, 6)
         di145.Channels(0).SampleRate = 5000
         Assert.Equal(750000 / (2 * 75), di145.Channels(0).SampleRate, 6)
         di145.Channels(0).SampleRate = 0

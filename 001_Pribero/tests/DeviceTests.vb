@@ -44,7 +44,9 @@ Public Class DeviceTests
     <Fact>
     Public Sub DiscoveryFindsTheAttachedDevices()
         Dim all = Discovery.DiscoverAll().Where(Function(c) c IsNot Nothing).ToArray()
-        Assert.Equal({"COM41", "COM42", "COM43"}, all.Select(Function(c) DirectCast(c, UsbConnection).Port).OrderBy(Function(p) p))
+        Assert.Equal({"COM41", "COM42", "COM43", "COM45"}, all.Select(Function(c) DirectCast(c, UsbConnection).Port).OrderBy(Function(p) p))
+        ' The device that does not answer is found, without its serial number.
+        Assert.True(String.IsNullOrEmpty(all.Single(Function(c) DirectCast(c, UsbConnection).Port = "COM45").SerialNumber))
         Dim di155 = Assert.Single(Discovery.DiscoverModel(GetType(DI155)))
         Assert.Equal("COM43", DirectCast(di155, UsbConnection).Port)
         Assert.Equal("SN000155", di155.SerialNumber)
@@ -76,6 +78,17 @@ Public Class DeviceTests
         Assert.Equal(StartResultCode.Success, di145.Connect())
         Assert.Equal("SN000145", di145.Connection.SerialNumber)
         Assert.Equal(StartResultCode.Success, di145.Disconnect())
+    End Sub
+
+    <Fact>
+    Public Sub ADeviceThatDoesNotAnswerFailsToConnectAndToStart()
+        For Each device As IDevice In {New DI145(), New DI149(), New DI155()}
+            DirectCast(device.Connection, UsbConnection).Port = "COM45"
+            Assert.Equal(StartResultCode.GeneralFailure, CObj(device).Connect())
+            device.Channels(0).Enabled = True
+            Assert.Equal(StartResultCode.GeneralFailure, device.Start())
+            device.Connection.Disconnect()
+        Next
     End Sub
 
     <Fact>

@@ -2,8 +2,8 @@ Imports System.Diagnostics
 Imports System.IO
 Imports Microsoft.Win32
 
-' Test helper: attaches one device stand-in of each model (stubs/Device/attach) in the test's
-' current folder, after clearing the device lists that Discovery reads, and ends them afterwards.
+' Test helper: attaches one device stand-in of each model (stubs/Device/attach), and one that
+' answers nothing, in the test's current folder, after clearing the device lists that Discovery reads, and ends them afterwards.
 Public Class StandIns
     Implements IDisposable
 
@@ -14,6 +14,7 @@ Public Class StandIns
         Attach("DI-145 SN000145 COM41")
         Attach("DI-149 SN000149 COM42")
         Attach("DI-155 SN000155 COM43 --gaps 5")
+        Attach("DI-145 SN000146 COM45 --silent")
     End Sub
 
     Private Sub Attach(arguments As String)

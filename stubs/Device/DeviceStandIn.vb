@@ -1,5 +1,5 @@
 ' Stand-in for the DI-145, DI-149 and DI-155 devices (hardware), one model a run:
-'     DeviceStandIn.exe MODEL SERIAL [--gaps SCAN,SCAN,...]
+'     DeviceStandIn.exe MODEL SERIAL [--gaps SCAN,SCAN,...] [--silent]
 ' It speaks the device's side of the serial protocol on stdin/stdout as the Pribero library
 ' expects it: ASCII commands ending in CR, each echoed with CR in one write; "info 6" answers with
 ' the serial number; slist, srate, bin, N0 and start set up a scan; after the echo of "start" the
@@ -7,7 +7,8 @@
 ' answered. D<hex> sets the digital outputs and R1 resets the counter. Every command received is
 ' logged on stderr. The signal: analog input n sends 100 * (n Mod 8 + 1) + (scan Mod 100) raw
 ' counts, the counter the scans since start or R1, each frequency input a fixed 1000 counts, and
-' the digital inputs scan Mod (their range + 1). --gaps flags the given scans as gaps.
+' the digital inputs scan Mod (their range + 1). --gaps flags the given scans as gaps; --silent
+' logs the commands and answers none, as a device that does not respond.
 Module DeviceStandIn
     Private _model As String
     Private _serial As String
@@ -19,10 +20,11 @@ Module DeviceStandIn
     Private _streamer As Thread
     Private _scan As Long
     Private _counterReset As Long
+    Private _silent As Boolean
 
     Function Main(args() As String) As Integer
         If args.Length < 2 Then
-            Console.Error.WriteLine("usage: DeviceStandIn.exe DI-145|DI-149|DI-155 SERIAL [--gaps SCAN,SCAN,...]")
+            Console.Error.WriteLine("usage: DeviceStandIn.exe DI-145|DI-149|DI-155 SERIAL [--gaps SCAN,SCAN,...] [--silent]")
             Return 2
         End If
         _model = args(0).ToUpperInvariant()
@@ -32,6 +34,7 @@ Module DeviceStandIn
                 _gaps.Add(Long.Parse(scan))
             Next
         End If
+        _silent = args.Contains("--silent")
         Console.Error.WriteLine(_model & " " & _serial & " ready")
         Dim input = Console.OpenStandardInput()
         Dim buffer(255) As Byte
@@ -61,6 +64,7 @@ Module DeviceStandIn
 
     Private Sub Command(line As String)
         Console.Error.WriteLine(line)
+        If _silent Then Return
         Dim parts = line.Split(" "c)
         If _streaming Then
             If line = "S0" Then

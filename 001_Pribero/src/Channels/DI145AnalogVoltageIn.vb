@@ -323,9 +323,6 @@ Public Class DI145AnalogVoltageIn
                 Else
                   _previousWrapCount = _currentWrapCount - 1
                 End If
-
-                _previousWrapCount = _currentWrapCount
-
               End If
 
             End If

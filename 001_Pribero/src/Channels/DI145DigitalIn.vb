@@ -118,11 +118,11 @@ Public Class DI145DigitalIn
             ' if the user disabled any of the other channels. So we need to propagate the _sampleRate to the 4 analog channels.
 
             For i As Integer = 0 To 3
-                ' Only the four analog channels receive the value, and each must be a
-                ' DI145AnalogVoltageIn or the cast throws. This channel's own _sampleRate is not
-                ' written here.
+                ' The four analog channels receive the value, and each must be a
+                ' DI145AnalogVoltageIn or the cast throws. This channel keeps it too.
                 CType(_Device.Channels(i), DI145AnalogVoltageIn)._sampleRate = value
             Next
+            _sampleRate = value
         End Set
 
     End Property
@@ -236,7 +236,6 @@ Public Class DI145DigitalIn
                                 Else
                                     _previousWrapCount = _currentWrapCount - 1
                                 End If
-                                _previousWrapCount = _currentWrapCount
                             End If
                         End If
                         'Calculate remaining number of points to transfer

@@ -214,7 +214,6 @@ Public Class DI155AnalogVoltageIn : Implements IAnalogVoltage, IIn
                             Else
                                 _previousWrapCount = _currentWrapCount - 1
                             End If
-                            _previousWrapCount = _currentWrapCount
                         End If
                     End If
                     remaining = remaining - count

@@ -161,7 +161,6 @@ Public Class DI155CounterIn : Implements ICounter, IIn
                             Else
                                 _previousWrapCount = _currentWrapCount - 1
                             End If
-                            _previousWrapCount = _currentWrapCount
                         End If
                     End If
                     remaining = remaining - count

@@ -187,7 +187,6 @@ Public Class DI155DigitalIn
 								Else
 									_previousWrapCount = _currentWrapCount - 1
 								End If
-								_previousWrapCount = _currentWrapCount
 							End If
 						End If
 						remaining -= blockSize

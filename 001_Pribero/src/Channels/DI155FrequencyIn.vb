@@ -245,7 +245,6 @@ Public Class DI155FrequencyIn : Implements IFrequency, IIn
                             Else
                                 _previousWrapCount = _currentWrapCount - 1
                             End If
-                            _previousWrapCount = _currentWrapCount
                         End If
                     End If
                     remaining = remaining - count

@@ -59,9 +59,9 @@ Public NotInheritable Class Discovery
                         Dim tmpSNStopwatch As Stopwatch = New Stopwatch
                         tmpSNStopwatch.Start
 
-                        ' Polls every 10 ms until at least 12 bytes are buffered. Nothing else
-                        ' ends this loop.
-                        While DirectCast(tmpconnection,UsbConnection)._SerialPort.BytesToRead < 12
+                        ' Polls every 10 ms until at least 18 bytes are buffered, for 1,000 ms
+                        ' at most; a shorter reply leaves the serial number empty.
+                        While DirectCast(tmpconnection,UsbConnection)._SerialPort.BytesToRead < 18 AndAlso tmpSNStopwatch.ElapsedMilliseconds < 1000
                             Threading.Thread.Sleep(10)
                         End While
 
@@ -127,6 +127,7 @@ Public NotInheritable Class Discovery
                 ' A missing Count value converts to 0, so the loop does not run.
                 nodeCount = CInt(regKeyConnected.GetValue("Count")) - 1
                 For i As Integer = 0 To nodeCount
+                  Try
                     str = CStr(regKeyConnected.GetValue(i.ToString))
                     If (str.ToUpper().Contains(UsbConnection.VID_PRIBERO_S) = True) Then
                         If str.Length >= 21 Then
@@ -149,12 +150,15 @@ Public NotInheritable Class Discovery
                                 ' Keeps everything after the first three characters of PortName,
                                 ' prefixed with "COM".
                                 dq.Port = "COM" & CStr(regKey.GetValue("PortName")).Substring(3)
+                                regKey.Close()
 
                                 connectionList.Add(dq)
                             End If
                         End If
                     End If
-
+                  Catch ex As Exception
+                    ' An entry that can't be read is skipped; the others are still found.
+                  End Try
                 Next i
             Catch ex As Exception
                 Return Nothing

@@ -153,7 +153,11 @@ Public Class UsbConnection
 
 	#Region "IConnection(IO)"
 	Public Function Read(ByVal buffer() As Byte,ByVal offset As Integer,ByVal size As Integer) As Integer Implements IConnectionIO.Read
-		_SerialPort.Read(buffer, offset, size)
+		' A serial read may return fewer bytes than asked for; read on until all size have come.
+		Dim count As Integer = 0
+		Do While count < size
+			count += _SerialPort.Read(buffer, offset + count, size - count)
+		Loop
 		return size
 	End Function
 

@@ -209,8 +209,8 @@ Public Class DI145
         If retval > 0 Then
             ' The digital state rides in the first word, so the digital channel adds a point but
             ' no word. For example, analog 0 and 2 plus digital give retval 3: _channelsEnabled is
-            ' 3 and _scanlistSize is 2. Digital alone still needs one word. When retval is 0 or
-            ' -1, both fields keep their previous values.
+            ' 3 and _scanlistSize is 2. Digital alone still needs one word. When retval is 0 (no
+            ' channel enabled) or -1 (the scan list could not be set), Start fails.
             _channelsEnabled = retval
             'In case digital channel is enabled
             If _digitalChannelEnabled Then
@@ -222,6 +222,8 @@ Public Class DI145
             Else
                 _scanlistSize = _channelsEnabled
             End If
+        Else
+            Return StartResultCode.GeneralFailure
         End If
 
         'Faster sample rates are not allowed in hardware binary mode
@@ -307,6 +309,7 @@ Public Class DI145
         Do Until captureResponse
 
             Thread.Sleep(5)
+            If responseTimer.ElapsedMilliseconds >= 1000 Then Return StartResultCode.GeneralFailure
 
             If _Connection.Available > 0 Then
                 Dim serialBuffer As Integer
@@ -440,7 +443,6 @@ Public Class DI145
                                 Else
                                     _previousWrapCount = _currentWrapCount - 1
                                 End If
-                                _previousWrapCount = _currentWrapCount
                             End If
                         End If
 
@@ -733,7 +735,7 @@ Public Class DI145
                                         'when the read method does its thing.
                                         CType(_Channels(_scanList(channelOffset).Number), DI145AnalogVoltageIn)._tailIndex += 1
                                         'check for wrap
-                                        If CType(_Channels(_scanList(channelOffset).Number), DI145AnalogVoltageIn)._tailIndex >= _DataBuffer.Length Then
+                                        If CType(_Channels(_scanList(channelOffset).Number), DI145AnalogVoltageIn)._tailIndex >= 1000000 Then
                                             CType(_Channels(_scanList(channelOffset).Number), DI145AnalogVoltageIn)._tailIndex = 0
                                         End If
                                     End If
@@ -756,7 +758,7 @@ Public Class DI145
                                         'when the read method does its thing.
                                         CType(_Channels(_scanList(channelOffset).Number), DI145DigitalIn)._tailIndex += 1
                                         'check for wrap
-                                        If CType(_Channels(_scanList(channelOffset).Number), DI145DigitalIn)._tailIndex >= _DataBuffer.Length Then
+                                        If CType(_Channels(_scanList(channelOffset).Number), DI145DigitalIn)._tailIndex >= 1000000 Then
                                             CType(_Channels(_scanList(channelOffset).Number), DI145DigitalIn)._tailIndex = 0
                                         End If
                                     End If
@@ -780,12 +782,12 @@ Public Class DI145
                             Next
                         Next
 
-                        ' When the head lands on the tail, the tail moves up one point so the ring
+                        ' When the head lands on the tail, the tail moves up one scan so the ring
                         ' is not read as empty.
                         _headIndex = bufferIndex
                         'Move interleaved tail if _headIndex collides with it
                         If _headIndex = _interleavedTailIndex Then
-                            _interleavedTailIndex += 1
+                            _interleavedTailIndex += _channelsEnabled
                             'Check for warp condition
                             If _interleavedTailIndex >= _DataBuffer.Length Then
                                 _interleavedTailIndex = 0
@@ -893,8 +895,10 @@ Public Class DI145
         Dim sw As New Stopwatch
         sw.Start()
 
-        ' At least 12 bytes must be buffered before reading.
-        Do Until _Connection._SerialPort.BytesToRead >= 12
+        ' At least 18 bytes must be buffered before reading; a device silent for 1,000 ms fails
+        ' Connect.
+        Do Until _Connection._SerialPort.BytesToRead >= 18
+            If sw.ElapsedMilliseconds >= 1000 Then Throw New TimeoutException()
             Thread.Sleep(10)
         Loop
 

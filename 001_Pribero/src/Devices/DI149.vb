@@ -331,6 +331,7 @@ Namespace Devices
                 ' Loops until the full "start" echo is matched. Bytes are read one at a time, so
                 ' nothing after the echo is consumed here.
                 System.Threading.Thread.Sleep(5)
+                If sw.ElapsedMilliseconds >= 1000 Then Return StartResultCode.GeneralFailure
                 'Stop reading when the EndScanList string is received
                 If _Connection.Available > 0 Then
                     Dim temp As Integer = _Connection.Read(readBuffer, 0, 1)
@@ -472,8 +473,6 @@ Namespace Devices
                                         Else 'tail index >= head index, (in sinc, but current tail is 1 greater than head)
                                             _previousWrapCount = _currentWrapCount - 1
                                         End If
-                                        ' Set the global and local tail wrap counter to the current value
-                                        _previousWrapCount = _currentWrapCount
                                     End If
 
                                 End If
@@ -835,7 +834,7 @@ Namespace Devices
                                     ' than read again.
                                     CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._tailIndex += 1
                                     ' Reset the tail to the beginning of the buffer
-                                    If CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._tailIndex >= _DataBuffer.Length Then
+                                    If CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._tailIndex >= 1000000 Then
                                         CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._tailIndex = 0
                                     End If
                                 End If
@@ -864,7 +863,7 @@ Namespace Devices
                                 ' If head index = tail index step advance the tail which brings resulting in tail following the head
                                 If CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._tailIndex = CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._headIndex Then
                                     CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._tailIndex += 1
-                                    If CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._tailIndex >= _DataBuffer.Length Then
+                                    If CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._tailIndex >= 1000000 Then
                                         CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._tailIndex = 0
                                     End If
                                 End If
@@ -889,7 +888,7 @@ Namespace Devices
                                 ' If head index = tail index step advance the tail which brings resulting in tail following the head
                                 If CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._tailIndex = CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._headIndex Then
                                     CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._tailIndex += 1
-                                    If CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._tailIndex >= _DataBuffer.Length Then
+                                    If CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._tailIndex >= 1000000 Then
                                         CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._tailIndex = 0
                                     End If
                                 End If
@@ -910,7 +909,7 @@ Namespace Devices
                                 ' If head index = tail index step advance the tail which brings resulting in tail following the head
                                 If CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._tailIndex = CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._headIndex Then
                                     CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._tailIndex += 1
-                                    If CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._tailIndex >= _DataBuffer.Length Then
+                                    If CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._tailIndex >= 1000000 Then
                                         CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._tailIndex = 0
                                     End If
                                 End If
@@ -934,9 +933,9 @@ Namespace Devices
                         _headIndex = writeIndex
                         ' Make sure tail is keep up with wrapping of the head
                         If _headIndex = _InterleavedTailIndex Then
-                            ' If the head lands on the interleaved tail, the tail moves one value
+                            ' If the head lands on the interleaved tail, the tail moves one scan
                             ' ahead and wraps at the end of the buffer.
-                            _InterleavedTailIndex += 1
+                            _InterleavedTailIndex += _channelsEnabled
                             If _InterleavedTailIndex >= _DataBuffer.Length Then
                                 _InterleavedTailIndex = 0
                             End If
@@ -1074,8 +1073,9 @@ Namespace Devices
             ' Start the stopwatch
             sw = New Stopwatch()
             sw.Start()
-            ' Waits until at least 12 bytes have arrived, however long that takes.
-            While _Connection._SerialPort.BytesToRead < 12
+            ' Waits until at least 18 bytes have arrived; a device silent for 1,000 ms fails Connect.
+            While _Connection._SerialPort.BytesToRead < 18
+                If sw.ElapsedMilliseconds >= 1000 Then Throw New TimeoutException()
                 Threading.Thread.Sleep(10)
             End While
             sw.Stop()

@@ -315,6 +315,7 @@ Namespace Devices
                 ' Be sure to give the system time to process other events
                 ' while we wait for the starting statement
                 Thread.Sleep(5)
+                If sw.ElapsedMilliseconds >= 1000 Then Return StartResultCode.GeneralFailure
 
                 If _Connection.Available > 0 Then
                     ' The echo is read one byte at a time so that no byte following it is consumed
@@ -449,7 +450,6 @@ Namespace Devices
                                     Else
                                         _previousWrapCount = _currentWrapCount - 1
                                     End If
-                                    _previousWrapCount = _currentWrapCount
                                 End If
                             End If
 
@@ -753,7 +753,7 @@ Namespace Devices
                                 ' place ahead, dropping the oldest sample.
                                 If CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._tailIndex = CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._headIndex Then
                                     CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._tailIndex += 1
-                                    If CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._tailIndex >= _DataBuffer.Length Then
+                                    If CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._tailIndex >= 1000000 Then
                                         CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._tailIndex = 0
                                     End If
                                 End If
@@ -773,7 +773,7 @@ Namespace Devices
                                 CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._headIndex = ((v1 \ _channelsEnabled) + 1) Mod 1000000
                                 If CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._tailIndex = CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._headIndex Then
                                     CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._tailIndex += 1
-                                    If CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._tailIndex >= _DataBuffer.Length Then
+                                    If CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._tailIndex >= 1000000 Then
                                         CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._tailIndex = 0
                                     End If
                                 End If
@@ -789,7 +789,7 @@ Namespace Devices
                                 CType(_Channels(sample), DI155CounterIn)._headIndex = ((v1 \ _channelsEnabled) + 1) Mod 1000000
                                 If CType(_Channels(sample), DI155CounterIn)._tailIndex = CType(_Channels(sample), DI155CounterIn)._headIndex Then
                                     CType(_Channels(sample), DI155CounterIn)._tailIndex += 1
-                                    If CType(_Channels(sample), DI155CounterIn)._tailIndex >= _DataBuffer.Length Then
+                                    If CType(_Channels(sample), DI155CounterIn)._tailIndex >= 1000000 Then
                                         CType(_Channels(sample), DI155CounterIn)._tailIndex = 0
                                     End If
                                 End If
@@ -805,7 +805,7 @@ Namespace Devices
                                 CType(_Channels(sample), DI155FrequencyIn)._headIndex = ((v1 \ _channelsEnabled) + 1) Mod 1000000
                                 If CType(_Channels(sample), DI155FrequencyIn)._tailIndex = CType(_Channels(sample), DI155FrequencyIn)._headIndex Then
                                     CType(_Channels(sample), DI155FrequencyIn)._tailIndex += 1
-                                    If CType(_Channels(sample), DI155FrequencyIn)._tailIndex >= _DataBuffer.Length Then
+                                    If CType(_Channels(sample), DI155FrequencyIn)._tailIndex >= 1000000 Then
                                         CType(_Channels(sample), DI155FrequencyIn)._tailIndex = 0
                                     End If
                                 End If
@@ -820,9 +820,9 @@ Namespace Devices
                         _headIndex = v1
 
                         ' When the writer has reached the reader's position, the interleaved tail
-                        ' is pushed one sample ahead, so the oldest data is overwritten.
+                        ' is pushed one scan ahead, so the oldest data is overwritten.
                         If _headIndex = _interleavedTailIndex Then
-                            _interleavedTailIndex = _interleavedTailIndex + 1
+                            _interleavedTailIndex = _interleavedTailIndex + _channelsEnabled
                             If _interleavedTailIndex >= _DataBuffer.Length Then
                                 _interleavedTailIndex = 0
                             End If
@@ -919,9 +919,9 @@ Namespace Devices
         End Function
 
         ''' <summary>
-        ''' Talks to the serial port directly, so it must run before binary mode. It waits with no
-        ''' time limit until 12 bytes arrive. A reply shorter than 18 characters, or one that cannot
-        ''' be cut, gives an empty string.
+        ''' Talks to the serial port directly, so it must run before binary mode. It waits until 18
+        ''' bytes arrive, and throws, failing Connect, when none do within 1,000 ms. A reply that
+        ''' cannot be cut gives an empty string.
         ''' </summary>
         Private Function GetSerialNumber() As String
             ' Stale input is discarded so the search below starts from this query's reply.
@@ -929,7 +929,8 @@ Namespace Devices
             _Connection._SerialPort.Write("info 6" & vbCr)
             Dim s As New Stopwatch
             s.Start()
-            While _Connection._SerialPort.BytesToRead < 12
+            While _Connection._SerialPort.BytesToRead < 18
+                If s.ElapsedMilliseconds >= 1000 Then Throw New TimeoutException()
                 Threading.Thread.Sleep(10)
             End While
             s.Stop()
