@@ -219,6 +219,24 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
+    Public Sub AChannelTheRingsLapTwiceReadsOnWithoutSkipping()
+        Dim di155 As New DI155 With {.Connection = Port(GetType(DI155), "COM43")}
+        di155.Connect()
+        Dim counter = di155.Channels(6)
+        counter.Enabled = True
+        counter.SampleRate = 10000
+        di155.Start()
+        Read(counter, 10)
+        ' 2,100,000 scans at 10,000 a second: the rings lap this reader twice.
+        Threading.Thread.Sleep(210000)
+        Dim first = Read(counter, 10000)
+        Dim second = Read(counter, 10000)
+        di155.Stop()
+        di155.DisConnect()
+        Assert.Equal((first(9999) + 1) And 16383, CInt(second(0)))
+    End Sub
+
+    <Fact>
     Public Sub AcquisitionGoesOnPastTheMillionScansTheRingsHold()
         Dim di155 As New DI155 With {.Connection = Port(GetType(DI155), "COM43")}
         di155.Connect()

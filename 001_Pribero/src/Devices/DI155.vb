@@ -181,8 +181,8 @@ Namespace Devices
 
         ''' <summary>
         ''' Setup commands go out in a fixed order: channel count, scan list, rate, binary mode,
-        ''' then start. Success is returned only after the start echo has been read; exceptions are
-        ''' not caught here.
+        ''' then start. Success is returned only after the start echo has been read, GeneralFailure
+        ''' when it has not come within 1,000 ms; exceptions are not caught here.
         ''' </summary>
         Public Function Start() As StartResultCode Implements IDevice.Start
             Dim flag As Boolean = False
