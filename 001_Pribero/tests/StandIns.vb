@@ -3,7 +3,8 @@ Imports System.IO
 Imports Microsoft.Win32
 
 ' Test helper: attaches one device stand-in of each model (stubs/Device/attach), and one that
-' answers nothing, in the test's current folder, after clearing the device lists that Discovery reads, and ends them afterwards.
+' answers nothing, in the test's current folder, after clearing the device lists that Discovery
+' reads, and ends them afterwards.
 Public Class StandIns
     Implements IDisposable
 

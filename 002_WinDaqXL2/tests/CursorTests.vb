@@ -100,11 +100,13 @@ Public Class CursorTests
                         End Sub)
             Start(program, program.Form.rdCursor, "5", "Before")
             Dim name = Assert.Single(program.Sheets())
-            Dim titles = From(50, "V", "degC", "Event Marker Comments", "Chn 1 Events", "Chn 2 Events")
-            Shows(program, name, {titles}.Concat(Enumerable.Range(1, 5).Select(
-                  Function(s) From(50, ExportTests.Values(s)).Concat({"", If(s = 3, "+", ""), If(s = 4, "-", "")}).ToArray())).ToArray())
+            Dim titles = {"V", "degC", "Event Marker Comments", "Chn 1 Events", "Chn 2 Events"}
+            ' The titles and scans 1 to 5 from a start column.
+            Dim block = Function(blanks As Integer) {From(blanks, titles)}.Concat(Enumerable.Range(1, 5).Select(
+                  Function(s) From(blanks, ExportTests.Values(s)).Concat({"", If(s = 3, "+", ""), If(s = 4, "-", "")}).ToArray())).ToArray()
+            Shows(program, name, block(50))
             program.MoveCursor(2)
-            Shows(program, name, titles)
+            Shows(program, name, From(50, titles))
 
             ' Y1 to AC; a cell of the user's beside the block stays.
             Back(program)
@@ -112,11 +114,10 @@ Public Class CursorTests
             program.MoveCursor(6)
             program.Run(Sub() program.Form.txtStartCell.Text = "Y1")
             Start(program, program.Form.rdCursor, "5", "Before")
-            Shows(program, name, {From(24, titles.Skip(50).ToArray())}.Concat(Enumerable.Range(1, 5).Select(
-                  Function(s) From(24, ExportTests.Values(s)).Concat({"", If(s = 3, "+", ""), If(s = 4, "-", "")}).ToArray())).ToArray())
+            Shows(program, name, block(24))
             program.Run(Sub() program.Form.WdqRange.Cells(3, 6).Value = "kept")
             program.MoveCursor(2)
-            Shows(program, name, From(24, titles.Skip(50).ToArray()).Concat({""}).ToArray(), From(30), From(29, "kept"))
+            Shows(program, name, From(24, titles).Concat({""}).ToArray(), From(30), From(29, "kept"))
         End Using
     End Sub
 
@@ -131,6 +132,10 @@ Public Class CursorTests
             Assert.Equal("WWB Export Error", program.Run(Function() dialog.Text))
             program.Run(Sub() ExportTests.Controls(dialog).OfType(Of Button).First(Function(b) b.Text = "OK").PerformClick())
             Shows(program, name, {Header}.Concat(Scans(10, 14)).ToArray())
+            ' Once the dialog's window is gone, the export goes on following the cursor.
+            Assert.True(SpinWait.SpinUntil(Function() program.Run(Function() Not dialog.IsHandleCreated), 5000))
+            program.MoveCursor(20)
+            Shows(program, name, {Header}.Concat(Scans(20, 24)).ToArray())
         End Using
     End Sub
 

@@ -920,7 +920,7 @@ Namespace Devices
 
         ''' <summary>
         ''' Talks to the serial port directly, so it must run before binary mode. It waits until 18
-        ''' bytes arrive, and throws, failing Connect, when none do within 1,000 ms. A reply that
+        ''' bytes arrive, and throws, failing Connect, when they have not within 1,000 ms. A reply that
         ''' cannot be cut gives an empty string.
         ''' </summary>
         Private Function GetSerialNumber() As String
