@@ -5,7 +5,6 @@ Imports System.Threading.Thread
 Imports System.Math
 Imports System.IO
 Imports Microsoft.VisualBasic
-Imports WWBLib
 Imports Pribero.Files.Wdq
 Imports System.Environment
 Imports Microsoft.Office.Interop
@@ -19,10 +18,9 @@ Partial Public Class frmMainXL
     Private Sub WWBCursorImport()
 
         Dim tme_StartedWWB As DateTime
-        Dim incr1, incr2, incr3, incr4, incr5, seekindex As Short
-        Dim i, j As Integer
+        Dim RelativeTimeStamp, outputDateTime, outputEventMarker, outputTimeOnly, outputEM1, seekindex As Short
+        Dim j As Integer
         Dim chnl As Double
-        Dim etmp2 As String
         Dim evm As String
         Dim index As Integer
         Dim timpoint As Double
@@ -37,33 +35,34 @@ Partial Public Class frmMainXL
             'Do Nothing
             Exit Sub
         End If
-        ' Each incr value is 0 or 1 and shifts the columns after it. Data starts at column incr1 +
-        ' incr2 + incr4, after the relative, date-time and time-only stamps in that order.
-        incr1 = 0
-        incr2 = 0
-        incr3 = 0
-        incr4 = 0
+        ' Each column flag is 0 or 1 and shifts the columns after it. Data starts at column
+        ' RelativeTimeStamp + outputDateTime + outputTimeOnly, after the relative, date-time and
+        ' time-only stamps in that order.
+        RelativeTimeStamp = 0
+        outputDateTime = 0
+        outputEventMarker = 0
+        outputTimeOnly = 0
         seekindex = 0
-        incr5 = 0
+        outputEM1 = 0
 
         ' Cursor and marker positions count scans of all channels. File seeks and mark positions
         ' count single samples, so they are multiplied by Channels.
         curpos = WWB1.WWBFileCursor
         timpos = WWB1.WWBFileMarker
         If chkRelativeTimeStamp.Checked = True Then
-            incr1 = 1
+            RelativeTimeStamp = 1
         End If
         If chkDateTime.Checked = True Then
-            incr2 = 1
+            outputDateTime = 1
         End If
         If chkEventMarker.Checked = True Then
-            incr3 = 1
+            outputEventMarker = 1
         End If
         If chkTimeOnly.Checked = True Then
-            incr4 = 1
+            outputTimeOnly = 1
         End If
-        If optEMAll.Checked = True Or optEMAll.Checked = True Then
-            incr5 = 1
+        If optEMAll.Checked = True Then
+            outputEM1 = 1
         End If
         ' Each row advances the date-time stamp by 1 / timpoint seconds. With a header rate of
         ' 1000 and 4 channels, timpoint is 250 and each row adds 0.004 s.
@@ -159,7 +158,7 @@ Partial Public Class frmMainXL
                             ' End stops the whole application at once, skipping form closing
                             ' events.
                             Try
-                                tempArray(j + extraRows, index + incr1 + incr2 + incr4) = dt1(readindex)
+                                tempArray(j + extraRows, index + RelativeTimeStamp + outputDateTime + outputTimeOnly) = dt1(readindex)
                             Catch
                                 'This exception seems to be a memory allocation issue.
                                 'Its not helpful to try clearing out the memory or running garbage collection.
@@ -196,23 +195,22 @@ Partial Public Class frmMainXL
                                                 End If
 
                                                 evm = "Resume"
-                                                etmp2 = wdqReadFile.Marks(seekindex).Timestamp
                                                 ' A nonzero sample index converts to True, so a
                                                 ' resume mark at sample 0 writes no cell.
                                                 If wdqReadFile.Marks(seekindex).Sample Then
                                                     If EMOneChannel And EventMarkerChannelOnly = 1 Then
-                                                        tempArray(j + extraRows, maxc + incr1 + incr2 + incr3 + incr4 + incr5) = evm
+                                                        tempArray(j + extraRows, maxc + RelativeTimeStamp + outputDateTime + outputEventMarker + outputTimeOnly + outputEM1) = evm
                                                         If EMHighlight Then
                                                             ' Worksheet cells are 1-based while tempArray is
                                                             ' 0-based, hence the +1 on both indexes. Colour goes
                                                             ' straight onto the sheet, while the value reaches
                                                             ' it only when tempArray is written after the loop.
-                                                            WdqRange.Cells(j + 1 + extraRows, maxc + incr1 + incr2 + incr3 + incr4 + incr5 + 1).interior.Color = RGB(ColorDialogEM.Color.R, ColorDialogEM.Color.G, ColorDialogEM.Color.B)
+                                                            WdqRange.Cells(j + 1 + extraRows, maxc + RelativeTimeStamp + outputDateTime + outputEventMarker + outputTimeOnly + outputEM1 + 1).interior.Color = RGB(ColorDialogEM.Color.R, ColorDialogEM.Color.G, ColorDialogEM.Color.B)
                                                         End If
                                                     ElseIf EMAll Then
-                                                        tempArray(j + extraRows, maxc + incr1 + incr2 + incr3 + incr4 + incr5 - 1) = evm
+                                                        tempArray(j + extraRows, maxc + RelativeTimeStamp + outputDateTime + outputEventMarker + outputTimeOnly + outputEM1 - 1) = evm
                                                         If EMHighlight Then
-                                                            WdqRange.Cells(j + 1 + extraRows, maxc + incr1 + incr2 + incr3 + incr4 + incr5).interior.Color = RGB(ColorDialogEM.Color.R, ColorDialogEM.Color.G, ColorDialogEM.Color.B)
+                                                            WdqRange.Cells(j + 1 + extraRows, maxc + RelativeTimeStamp + outputDateTime + outputEventMarker + outputTimeOnly + outputEM1).interior.Color = RGB(ColorDialogEM.Color.R, ColorDialogEM.Color.G, ColorDialogEM.Color.B)
                                                         End If
                                                     End If
                                                 End If
@@ -224,9 +222,9 @@ Partial Public Class frmMainXL
                                             If (wdqReadFile.Marks(seekindex).Comment > " ") Then
                                                 evm = wdqReadFile.Marks(seekindex).Comment
                                                 If EMComment Then
-                                                    tempArray(j + extraRows, maxc + incr1 + incr2 + incr3 + incr4 - 1) = evm
+                                                    tempArray(j + extraRows, maxc + RelativeTimeStamp + outputDateTime + outputEventMarker + outputTimeOnly - 1) = evm
                                                     If EMHighlight Then
-                                                        WdqRange.Cells(j + 1 + extraRows, maxc + incr1 + incr2 + incr3 + incr4).interior.Color = RGB(ColorDialogEM.Color.R, ColorDialogEM.Color.G, ColorDialogEM.Color.B)
+                                                        WdqRange.Cells(j + 1 + extraRows, maxc + RelativeTimeStamp + outputDateTime + outputEventMarker + outputTimeOnly).interior.Color = RGB(ColorDialogEM.Color.R, ColorDialogEM.Color.G, ColorDialogEM.Color.B)
                                                     End If
                                                 End If
                                             Else
@@ -243,14 +241,14 @@ Partial Public Class frmMainXL
                                                 If EMAll And (wdqReadFile.Marks(seekindex).Comment < " ") Then
                                                     ' With all channels shown, each channel has its own
                                                     ' marker column, offset by chnl.
-                                                    tempArray(j + extraRows, maxc + incr5 + incr1 + incr2 + incr3 + incr4 + chnl - 1) = evm
+                                                    tempArray(j + extraRows, maxc + outputEM1 + RelativeTimeStamp + outputDateTime + outputEventMarker + outputTimeOnly + chnl - 1) = evm
                                                     If EMHighlight Then
-                                                        WdqRange.Cells(j + 1 + extraRows, maxc + incr5 + incr1 + incr2 + incr3 + incr4 + chnl).interior.Color = RGB(ColorDialogEM.Color.R, ColorDialogEM.Color.G, ColorDialogEM.Color.B)
+                                                        WdqRange.Cells(j + 1 + extraRows, maxc + outputEM1 + RelativeTimeStamp + outputDateTime + outputEventMarker + outputTimeOnly + chnl).interior.Color = RGB(ColorDialogEM.Color.R, ColorDialogEM.Color.G, ColorDialogEM.Color.B)
                                                     End If
                                                 ElseIf EMOneChannel And (chnl + 1) = EventMarkerChannelOnly And (wdqReadFile.Marks(seekindex).Comment < " ") Then
-                                                    tempArray(j + extraRows, maxc + incr5 + incr1 + incr2 + incr3 + incr4) = evm
+                                                    tempArray(j + extraRows, maxc + outputEM1 + RelativeTimeStamp + outputDateTime + outputEventMarker + outputTimeOnly) = evm
                                                     If EMHighlight Then
-                                                        WdqRange.Cells(j + 1 + extraRows, maxc + incr5 + incr1 + incr2 + incr3 + incr4 + 1).interior.Color = RGB(ColorDialogEM.Color.R, ColorDialogEM.Color.G, ColorDialogEM.Color.B)
+                                                        WdqRange.Cells(j + 1 + extraRows, maxc + outputEM1 + RelativeTimeStamp + outputDateTime + outputEventMarker + outputTimeOnly + 1).interior.Color = RGB(ColorDialogEM.Color.R, ColorDialogEM.Color.G, ColorDialogEM.Color.B)
                                                     End If
                                                 End If
                                             End If
@@ -264,19 +262,18 @@ Partial Public Class frmMainXL
                             End While
                             readindex += 1
                         Next
-                        i = 1
                         If chkRelativeTimeStamp.Checked = True Then
                             ' The relative stamp starts at 0.000000 for the first row of the block
                             ' and grows by one scan per row. With WWBTimePointer = 0.001 and maxc
                             ' = 4 that is 0.004 per row.
-                            tempArray(j + extraRows, incr1 - 1) = Format(ExportCursorTimeAdj, "0.000000")
+                            tempArray(j + extraRows, RelativeTimeStamp - 1) = Format(ExportCursorTimeAdj, "0.000000")
                             ExportCursorTimeAdj += WWBTimePointer * maxc
                         End If
                         If chkDateTime.Checked = True Then
-                            tempArray(j + extraRows, incr1 + incr2 - 1) = tme_StartedWWB.ToString(sDateTimeFormat)
+                            tempArray(j + extraRows, RelativeTimeStamp + outputDateTime - 1) = tme_StartedWWB.ToString(sDateTimeFormat)
                         End If
                         If chkTimeOnly.Checked = True Then
-                            tempArray(j + extraRows, incr1 + incr2 + incr4 - 1) = tme_StartedWWB.ToString(sTimeOnly)
+                            tempArray(j + extraRows, RelativeTimeStamp + outputDateTime + outputTimeOnly - 1) = tme_StartedWWB.ToString(sTimeOnly)
                         End If
                         If chkDateTime.Checked = True Or chkTimeOnly.Checked = True Then
                             ' The running date-time advances only when a date or time column is
@@ -363,7 +360,7 @@ Partial Public Class frmMainXL
                                         ' Rows are placed by distance from the marker, so rows
                                         ' already on the sheet stay and only rows from oldcurpos
                                         ' onward are filled.
-                                        tempArray((oldcurpos - timpos) + j + extraRows, index + incr1 + incr2 + incr4) = dt1(readindex)
+                                        tempArray((oldcurpos - timpos) + j + extraRows, index + RelativeTimeStamp + outputDateTime + outputTimeOnly) = dt1(readindex)
                                         'now check marks
                                         While seekindex <= UBound(wdqReadFile.Marks)
                                             If wdqReadFile.Marks(seekindex).Sample < (oldcurpos * wdqReadFile.Header.Channels) And (seekindex + 1) <= (UBound(wdqReadFile.Marks)) Then
@@ -378,17 +375,16 @@ Partial Public Class frmMainXL
 
                                                             End If
                                                             evm = "Resume"
-                                                            etmp2 = wdqReadFile.Marks(seekindex).Timestamp
                                                             If wdqReadFile.Marks(seekindex).Sample Then
                                                                 If EMOneChannel And EventMarkerChannelOnly = 1 Then
-                                                                    tempArray((oldcurpos - timpos) + j + extraRows, maxc + incr1 + incr2 + incr3 + incr4 + incr5) = evm
+                                                                    tempArray((oldcurpos - timpos) + j + extraRows, maxc + RelativeTimeStamp + outputDateTime + outputEventMarker + outputTimeOnly + outputEM1) = evm
                                                                     If EMHighlight Then
-                                                                        WdqRange.Cells((oldcurpos - timpos) + j + 1 + extraRows, maxc + incr1 + incr2 + incr3 + incr4 + incr5 + 1).interior.Color = RGB(ColorDialogEM.Color.R, ColorDialogEM.Color.G, ColorDialogEM.Color.B)
+                                                                        WdqRange.Cells((oldcurpos - timpos) + j + 1 + extraRows, maxc + RelativeTimeStamp + outputDateTime + outputEventMarker + outputTimeOnly + outputEM1 + 1).interior.Color = RGB(ColorDialogEM.Color.R, ColorDialogEM.Color.G, ColorDialogEM.Color.B)
                                                                     End If
                                                                 ElseIf EMAll Then
-                                                                    tempArray((oldcurpos - timpos) + j + extraRows, maxc + incr1 + incr2 + incr3 + incr4 + incr5 - 1) = evm
+                                                                    tempArray((oldcurpos - timpos) + j + extraRows, maxc + RelativeTimeStamp + outputDateTime + outputEventMarker + outputTimeOnly + outputEM1 - 1) = evm
                                                                     If EMHighlight Then
-                                                                        WdqRange.Cells((oldcurpos - timpos) + j + 1 + extraRows, maxc + incr1 + incr2 + incr3 + incr4 + incr5).interior.Color = RGB(ColorDialogEM.Color.R, ColorDialogEM.Color.G, ColorDialogEM.Color.B)
+                                                                        WdqRange.Cells((oldcurpos - timpos) + j + 1 + extraRows, maxc + RelativeTimeStamp + outputDateTime + outputEventMarker + outputTimeOnly + outputEM1).interior.Color = RGB(ColorDialogEM.Color.R, ColorDialogEM.Color.G, ColorDialogEM.Color.B)
                                                                     End If
                                                                 End If
                                                             End If
@@ -397,9 +393,9 @@ Partial Public Class frmMainXL
                                                         If (wdqReadFile.Marks(seekindex).Comment > " ") Then
                                                             evm = wdqReadFile.Marks(seekindex).Comment
                                                             If EMComment Then
-                                                                tempArray((oldcurpos - timpos) + j + extraRows, maxc + incr1 + incr2 + incr3 + incr4 - 1) = evm
+                                                                tempArray((oldcurpos - timpos) + j + extraRows, maxc + RelativeTimeStamp + outputDateTime + outputEventMarker + outputTimeOnly - 1) = evm
                                                                 If EMHighlight Then
-                                                                    WdqRange.Cells((oldcurpos - timpos) + j + 1 + extraRows, maxc + incr1 + incr2 + incr3 + incr4).interior.Color = RGB(ColorDialogEM.Color.R, ColorDialogEM.Color.G, ColorDialogEM.Color.B)
+                                                                    WdqRange.Cells((oldcurpos - timpos) + j + 1 + extraRows, maxc + RelativeTimeStamp + outputDateTime + outputEventMarker + outputTimeOnly).interior.Color = RGB(ColorDialogEM.Color.R, ColorDialogEM.Color.G, ColorDialogEM.Color.B)
                                                                 End If
                                                             End If
                                                         Else
@@ -410,14 +406,14 @@ Partial Public Class frmMainXL
                                                             End If
                                                             evm = slopeTemp
                                                             If EMAll And (wdqReadFile.Marks(seekindex).Comment < " ") Then
-                                                                tempArray((oldcurpos - timpos) + j + extraRows, maxc + incr5 + incr1 + incr2 + incr3 + incr4 + chnl - 1) = evm
+                                                                tempArray((oldcurpos - timpos) + j + extraRows, maxc + outputEM1 + RelativeTimeStamp + outputDateTime + outputEventMarker + outputTimeOnly + chnl - 1) = evm
                                                                 If EMHighlight Then
-                                                                    WdqRange.Cells((oldcurpos - timpos) + j + 1 + extraRows, maxc + incr5 + incr1 + incr2 + incr3 + incr4 + chnl).interior.Color = RGB(ColorDialogEM.Color.R, ColorDialogEM.Color.G, ColorDialogEM.Color.B)
+                                                                    WdqRange.Cells((oldcurpos - timpos) + j + 1 + extraRows, maxc + outputEM1 + RelativeTimeStamp + outputDateTime + outputEventMarker + outputTimeOnly + chnl).interior.Color = RGB(ColorDialogEM.Color.R, ColorDialogEM.Color.G, ColorDialogEM.Color.B)
                                                                 End If
                                                             ElseIf EMOneChannel And (chnl + 1) = EventMarkerChannelOnly And (wdqReadFile.Marks(seekindex).Comment < " ") Then
-                                                                tempArray((oldcurpos - timpos) + j + extraRows, maxc + incr5 + incr1 + incr2 + incr3 + incr4) = evm
+                                                                tempArray((oldcurpos - timpos) + j + extraRows, maxc + outputEM1 + RelativeTimeStamp + outputDateTime + outputEventMarker + outputTimeOnly) = evm
                                                                 If EMHighlight Then
-                                                                    WdqRange.Cells((oldcurpos - timpos) + j + 1 + extraRows, maxc + incr5 + incr1 + incr2 + incr3 + incr4 + 1).interior.Color = RGB(ColorDialogEM.Color.R, ColorDialogEM.Color.G, ColorDialogEM.Color.B)
+                                                                    WdqRange.Cells((oldcurpos - timpos) + j + 1 + extraRows, maxc + outputEM1 + RelativeTimeStamp + outputDateTime + outputEventMarker + outputTimeOnly + 1).interior.Color = RGB(ColorDialogEM.Color.R, ColorDialogEM.Color.G, ColorDialogEM.Color.B)
                                                                 End If
                                                             End If
                                                         End If
@@ -431,19 +427,18 @@ Partial Public Class frmMainXL
                                         readindex += 1
                                     Next
 
-                                    i = 1
                                     If chkRelativeTimeStamp.Checked = True Then
                                         ' Unlike the cursor export, this running value persists
                                         ' between calls. It is reset only when the cursor goes
                                         ' back before the marker.
-                                        tempArray((oldcurpos - timpos) + j + extraRows, incr1 - 1) = Format(WWBTimePointerIncrementAdj, "0.000000")
+                                        tempArray((oldcurpos - timpos) + j + extraRows, RelativeTimeStamp - 1) = Format(WWBTimePointerIncrementAdj, "0.000000")
                                         WWBTimePointerIncrementAdj += (WWBTimePointer * maxc)
                                     End If
                                     If chkDateTime.Checked = True Then
-                                        tempArray((oldcurpos - timpos) + j + extraRows, incr1 + incr2 - 1) = tme_StartedWWB.ToString(sDateTimeFormat)
+                                        tempArray((oldcurpos - timpos) + j + extraRows, RelativeTimeStamp + outputDateTime - 1) = tme_StartedWWB.ToString(sDateTimeFormat)
                                     End If
                                     If chkTimeOnly.Checked = True Then
-                                        tempArray((oldcurpos - timpos) + j + extraRows, incr1 + incr2 + incr4 - 1) = tme_StartedWWB.ToString(sTimeOnly)
+                                        tempArray((oldcurpos - timpos) + j + extraRows, RelativeTimeStamp + outputDateTime + outputTimeOnly - 1) = tme_StartedWWB.ToString(sTimeOnly)
                                     End If
                                     If chkDateTime.Checked = True Or chkTimeOnly.Checked = True Then
                                         tme_StartedWWB = tme_StartedWWB.AddSeconds(1 / timpoint)

@@ -9,22 +9,19 @@ Partial Public Class frmMainXL
     Inherits System.Windows.Forms.Form
 
 
-    Private Sub ImportEntireFile1()
+    Private Sub ImportEntireFile()
         Dim i As Integer
         Dim j As Short
-        Dim iNumChecked As Short
         Dim RelativeTimeStamp As Short
         Dim outputDateTime As Short
         Dim outputEventMarker As Short
         Dim outputTimeOnly As Short
         Dim outputEM1 As Short
         Dim i1 As Short
-        Dim iEventTime As Short
         Dim iSkip As Long
         Dim EMString As String
         Dim EMNumber As String
         Dim EMChannel As Double
-        Dim bFirst As Boolean = False
         RelativeTimeStamp = 0
         outputDateTime = 0
         outputEventMarker = 0
@@ -36,14 +33,10 @@ Partial Public Class frmMainXL
         If chkEventMarker.Checked = True Then outputEventMarker = 1
         If chkTimeOnly.Checked = True Then outputTimeOnly = 1
         ' outputEM1 adds one column for the resume text when all channels' markers are shown.
-        If optEMAll.Checked = True Or optEMAll.Checked = True Then outputEM1 = 1
-        Dim iSamp As Integer
-        Dim nColNdx As Integer
-        Dim iNumSampTime As Double
-        iNumSampTime = 0
-        Dim bytes As Integer
+        If optEMAll.Checked = True Then outputEM1 = 1
+        Dim headerRows As Integer
         ' The number of header rows, which is used to reduce the row limit.
-        bytes = UBound(tempHeaderArray, 1) + 1 'количество строк в заголовке
+        headerRows = UBound(tempHeaderArray, 1) + 1 'количество строк в заголовке
 
         Dim numRowsLimit As Integer = xlsSheet.Rows.Count  'лимит строк в эксель (разный для разных версий экселя)
         Dim numRows As Integer 'кол-во строк с данными в файле
@@ -53,7 +46,7 @@ Partial Public Class frmMainXL
             MsgBox("Warning! File Size is greater than row limit in Excel.  Data import will stop at worksheet row limit. The row limit for your version of Excel is " & numRowsLimit & "." & vbNewLine & vbNewLine & "To export the entire file as a .csv file for Excel, in WWB go to File - Save As.", MsgBoxStyle.OkOnly, "WWB Export Error")
             ' The header rows take part of the sheet's limit, so only the remaining rows are used
             ' for data. numRows is the last data row's index, as below.
-            numRows = numRowsLimit - bytes - 1 'кол-во строк с данными, которое можно загрузить в ёкс
+            numRows = numRowsLimit - headerRows - 1 'кол-во строк с данными, которое можно загрузить в ёкс
             ' ReDim without Preserve clears the array, so the header rows must be copied back in
             ' after this line.
             ReDim tempArray(numRowsLimit, (maxc + extraColumns - 1))
@@ -99,13 +92,9 @@ Partial Public Class frmMainXL
 
         If VarType(dt1) <> 0 Then ' проверка, чтобы массив dt1 в котором хранятся данные оказался не пустым
             iSkip = 0 ' ставим указатель в массиве dt1 на 0
-            iSamp = 0
 
-            Dim iNumSamplesPerWrite As Long = 0
-            Dim lastSample As Double
-            lastSample = 0
             Dim dTimestamp As Double
-            dTimestamp = CDbl("0.000")
+            dTimestamp = 0
             Dim dt As Date
             dt = wdqReadFile.Header.TimeStarted
             If optLocalTime.Checked Then
@@ -204,7 +193,6 @@ Partial Public Class frmMainXL
                         End If
                     End If
                     iSkip = iSkip + 1
-                    iSamp = iSamp + 1
                 Next j
                 If chkRelativeTimeStamp.Checked = True Then
                     Try

@@ -27,11 +27,10 @@ Partial Public Class frmMainXL
         Dim scdif, rwdif, scolrem As Integer
         Dim chn As Short
         Dim col2 As Integer
-        Dim streamReader As FileStream
+        Dim workbookFile As FileStream
         Dim ex As Exception
         Dim tzString As String
         Dim Row As Integer
-        Dim guid As Guid
 
         If backClicked = False Then
             'open a new spreadsheet, or re-open same spreadsheet
@@ -42,9 +41,9 @@ Partial Public Class frmMainXL
                     ' file. If it throws, for example because Excel already has the workbook open,
                     ' the Catch attaches to that running Excel and workbook and jumps to
                     ' WorksheetName, skipping AppActivate.
-                    streamReader = File.Open(txtExistingSheet.Text, FileMode.Open, FileAccess.Read, FileShare.None)
-                    streamReader.Close()
-                    streamReader = Nothing
+                    workbookFile = File.Open(txtExistingSheet.Text, FileMode.Open, FileAccess.Read, FileShare.None)
+                    workbookFile.Close()
+                    workbookFile = Nothing
                 Catch ex
                     'open existing excel file; when Excel does not hold it, it is opened below
                     Try
@@ -59,7 +58,6 @@ Partial Public Class frmMainXL
                 Try
                     ' Any failure creating the instance or opening the workbook is reported as
                     ' Excel missing, and End stops the whole program.
-                    guid = New Guid("{00024500-0000-0000-C000-000000000046}")
                     xlsApp = CreateObject("Excel.Application")
                     xlsWB = xlsApp.Workbooks.Open(txtExistingSheet.Text)
                     xlsSheet = xlsWB.Worksheets(1)
@@ -71,7 +69,6 @@ Partial Public Class frmMainXL
             Else
                 'establish new xls handles and new spreadsheet
                 Try
-                    guid = New Guid("{00024500-0000-0000-C000-000000000046}")
                     xlsApp = CreateObject("Excel.Application")
                     xlsWB = xlsApp.Workbooks.Add
                     xlsSheet = xlsWB.Worksheets(1)
@@ -87,7 +84,6 @@ Partial Public Class frmMainXL
             If optBackNewWS.Checked = True Then
                 xlsApp = Nothing
                 'establish new xls handles and new spreadsheet
-                guid = New Guid("{00024500-0000-0000-C000-000000000046}")
                 xlsApp = CreateObject("Excel.Application")
                 xlsWB = xlsApp.Workbooks.Add
                 xlsSheet = xlsWB.Worksheets(1)
@@ -98,7 +94,6 @@ Partial Public Class frmMainXL
                     ' new instance is started instead.
                     If (xlsApp.Workbooks.Count) = 0 Then
                         'establish new xls handles and new spreadsheet
-                        guid = New Guid("{00024500-0000-0000-C000-000000000046}")
                         xlsApp = CreateObject("Excel.Application")
                         xlsWB = xlsApp.Workbooks.Add
                         xlsSheet = xlsWB.Worksheets(1)
@@ -110,7 +105,6 @@ Partial Public Class frmMainXL
                 Else
                     If (xlsApp.Workbooks.Count) = 0 Then
                         'establish new xls handles and new spreadsheet
-                        guid = New Guid("{00024500-0000-0000-C000-000000000046}")
                         xlsApp = CreateObject("Excel.Application")
                         xlsWB = xlsApp.Workbooks.Add
                         xlsSheet = xlsWB.Worksheets(1)
@@ -350,7 +344,7 @@ WorksheetName:
 
         ' The import runs from here only for the entire-file option.
         If (rdEntireFile.Checked = True) Then
-            ImportEntireFile1()
+            ImportEntireFile()
         End If
 
     End Sub
