@@ -102,9 +102,9 @@ Namespace Channels
         Public Function GetData(Of T)(ByVal buffer() As T, ByVal offset As Integer, ByVal size As Integer) As Integer Implements IIn.GetData
             Dim remaining As Integer = size
             Dim count As Integer = 0
-            Dim _availablePoints As Integer = 0
+            Dim availablePoints As Integer = 0
             Dim dataOffset As Integer = offset
-            Dim _tempCount As Integer
+            Dim toBufferEnd As Integer
             Try
                 ' Loops until size samples are copied, sleeping 50 ms with Application.DoEvents
                 ' whenever nothing is waiting. There is no timeout, and any exception returns -1.
@@ -112,31 +112,31 @@ Namespace Channels
                     SyncLock _channelBuffer.SyncRoot
                         ' The lock is released after this read, and the copy below uses this
                         ' count.
-                        _availablePoints = CalculateAvailablePoints()
+                        availablePoints = CalculateAvailablePoints()
                     End SyncLock
 
-                    If _availablePoints <= 0 Then
+                    If availablePoints <= 0 Then
                         Thread.Sleep(50)
                         Application.DoEvents()
                         Continue Do
                     End If
 
                     SyncLock _channelBuffer.SyncRoot
-                        If _availablePoints > remaining Then
+                        If availablePoints > remaining Then
                             count = remaining
                         Else
-                            count = _availablePoints
+                            count = availablePoints
                         End If
 
                         ' Wrap-around copy. Example: tail 999,999 and count 4 copy 1 sample, then
                         ' 3 from index 0, leaving the tail at 3.
                         If _tailIndex + count > 1000000 Then
-                            _tempCount = 1000000 - _tailIndex
-                            Array.Copy(Me._channelBuffer, _tailIndex, buffer, dataOffset, _tempCount)
-                            dataOffset = dataOffset + _tempCount
-                            Array.Copy(Me._channelBuffer, 0, buffer, dataOffset, count - _tempCount)
-                            dataOffset = dataOffset + (count - _tempCount)
-                            _tailIndex = count - _tempCount
+                            toBufferEnd = 1000000 - _tailIndex
+                            Array.Copy(Me._channelBuffer, _tailIndex, buffer, dataOffset, toBufferEnd)
+                            dataOffset = dataOffset + toBufferEnd
+                            Array.Copy(Me._channelBuffer, 0, buffer, dataOffset, count - toBufferEnd)
+                            dataOffset = dataOffset + (count - toBufferEnd)
+                            _tailIndex = count - toBufferEnd
                             _previousWrapCount = _currentWrapCount
                         ElseIf _tailIndex + count = 1000000 Then
                             Array.Copy(Me._channelBuffer, _tailIndex, buffer, dataOffset, count)
@@ -162,8 +162,7 @@ Namespace Channels
                 Loop
                 'Increment channel tail indexes
                 DirectCast(_Device, DI149)._interleavedTailIndex = _tailIndex * DirectCast(_Device, DI149)._channelsEnabled
-                _tempCount = size
-                Return _tempCount
+                Return size
             Catch ex As Exception
                 Return -1
             End Try
@@ -175,12 +174,12 @@ Namespace Channels
         ''' the head. Previous above current gives -1.
         ''' </summary>
         Private Function CalculateAvailablePoints() As Integer
-            Dim _LastWrapDifference As Integer = _previousWrapCount
-            If _LastWrapDifference = _currentWrapCount Then
+            Dim tailWrapCount As Integer = _previousWrapCount
+            If tailWrapCount = _currentWrapCount Then
                 Return _headIndex - _tailIndex
-            ElseIf _LastWrapDifference < _currentWrapCount - 1 Then
+            ElseIf tailWrapCount < _currentWrapCount - 1 Then
                 Return 1000000
-            ElseIf _LastWrapDifference < _currentWrapCount Then
+            ElseIf tailWrapCount < _currentWrapCount Then
                 If _headIndex >= _tailIndex Then
                     Return 1000000
                 Else
@@ -217,13 +216,13 @@ Namespace Channels
 
 
         Private Function GetScanListSize() As Int32
-            Dim _temp As Int32 = 0
+            Dim size As Int32 = 0
             For i As Int32 = 0 To 10 Step 1
                 If Me._Device.Channels(i).Enabled Then
-                    _temp = _temp + 1
+                    size = size + 1
                 End If
             Next
-            Return _temp
+            Return size
         End Function
 
         ''' <summary>
@@ -232,17 +231,17 @@ Namespace Channels
         ''' </summary>
         Private Function GetActualSampleRate(ByVal _DesiredSampleRate As Double) As Double
             If _DesiredSampleRate > 0.0 Then
-                Dim _ScanListSize As Int32 = GetScanListSize()
-                If _ScanListSize > 0 Then
+                Dim scanListSize As Int32 = GetScanListSize()
+                If scanListSize > 0 Then
                     ' Below about 0.00035 the quotient exceeds Int32, and the conversion throws
                     ' OverflowException.
-                    Dim _tempRateCounter As Int32 = Math.Round(CDbl(750000) / _DesiredSampleRate)
-                    If _tempRateCounter < 75 * _ScanListSize Then
-                        _tempRateCounter = 75 * _ScanListSize
-                    ElseIf _tempRateCounter > 65535 Then
-                        _tempRateCounter = 65535
+                    Dim rateCounter As Int32 = Math.Round(CDbl(750000) / _DesiredSampleRate)
+                    If rateCounter < 75 * scanListSize Then
+                        rateCounter = 75 * scanListSize
+                    ElseIf rateCounter > 65535 Then
+                        rateCounter = 65535
                     End If
-                    Return CDbl(750000) / CDbl(_tempRateCounter)
+                    Return CDbl(750000) / CDbl(rateCounter)
                 Else
                     Return 0.0
                 End If

@@ -121,9 +121,9 @@ Namespace Channels
         Public Function GetData(Of T)(ByVal buffer() As T, ByVal offset As Integer, ByVal size As Integer) As Integer Implements IIn.GetData
             Dim remaining As Integer = size
             Dim count As Integer = 0
-            Dim _availablePoints As Integer = 0
+            Dim availablePoints As Integer = 0
             Dim dataOffset As Integer = offset
-            Dim _tempCount As Integer
+            Dim toBufferEnd As Integer
             Try
 
                 ' While empty, waits in 50 ms sleeps with Application.DoEvents and no timeout. Any
@@ -133,31 +133,31 @@ Namespace Channels
 
                         ' The count read here is a snapshot. The lock is released before the copy
                         ' below, which is sized from it.
-                        _availablePoints = CalculateAvailablePoints()
+                        availablePoints = CalculateAvailablePoints()
                     End SyncLock
 
-                    If _availablePoints <= 0 Then
+                    If availablePoints <= 0 Then
                         Thread.Sleep(50)
                         Application.DoEvents()
                         Continue Do
                     End If
 
                     SyncLock _channelBuffer.SyncRoot
-                        If _availablePoints > remaining Then
+                        If availablePoints > remaining Then
                             count = remaining
                         Else
-                            count = _availablePoints
+                            count = availablePoints
                         End If
 
                         ' Split copy at the buffer end. Example: tail 999,800 and count 300 copy
                         ' 200, then 100 from index 0, leaving the tail at 100.
                         If _tailIndex + count > 1000000 Then
-                            _tempCount = 1000000 - _tailIndex
-                            Array.Copy(Me._channelBuffer, _tailIndex, buffer, dataOffset, _tempCount)
-                            dataOffset = dataOffset + _tempCount
-                            Array.Copy(Me._channelBuffer, 0, buffer, dataOffset, count - _tempCount)
-                            dataOffset = dataOffset + (count - _tempCount)
-                            _tailIndex = count - _tempCount
+                            toBufferEnd = 1000000 - _tailIndex
+                            Array.Copy(Me._channelBuffer, _tailIndex, buffer, dataOffset, toBufferEnd)
+                            dataOffset = dataOffset + toBufferEnd
+                            Array.Copy(Me._channelBuffer, 0, buffer, dataOffset, count - toBufferEnd)
+                            dataOffset = dataOffset + (count - toBufferEnd)
+                            _tailIndex = count - toBufferEnd
                             _previousWrapCount = _currentWrapCount
                         ElseIf _tailIndex + count = 1000000 Then
                             Array.Copy(Me._channelBuffer, _tailIndex, buffer, dataOffset, count)
@@ -183,8 +183,7 @@ Namespace Channels
                 Loop
                 'Increment channel tail indexes
                 DirectCast(_Device, DI149)._interleavedTailIndex = _tailIndex * DirectCast(_Device, DI149)._channelsEnabled
-                _tempCount = size
-                Return _tempCount
+                Return size
             Catch ex As Exception
                 Return -1
             End Try
@@ -197,12 +196,12 @@ Namespace Channels
         ''' previous count above the current one gives -1.
         ''' </summary>
         Private Function CalculateAvailablePoints() As Integer
-            Dim _LastWrapDifference As Integer = _previousWrapCount
-            If _LastWrapDifference = _currentWrapCount Then
+            Dim tailWrapCount As Integer = _previousWrapCount
+            If tailWrapCount = _currentWrapCount Then
                 Return _headIndex - _tailIndex
-            ElseIf _LastWrapDifference < _currentWrapCount - 1 Then
+            ElseIf tailWrapCount < _currentWrapCount - 1 Then
                 Return 1000000
-            ElseIf _LastWrapDifference < _currentWrapCount Then
+            ElseIf tailWrapCount < _currentWrapCount Then
                 If _headIndex >= _tailIndex Then
                     Return 1000000
                 Else
@@ -247,7 +246,7 @@ Namespace Channels
             Dim r20 As New Range(Of Double)
             Dim r10 As New Range(Of Double)
             Dim r5 As New Range(Of Double)
-            ' Entry 0 is added first so it stays at index 0, which GetIputRange uses as its
+            ' Entry 0 is added first so it stays at index 0, which GetInputRange uses as its
             ' starting choice.
             Dim r0 As New Range(Of Double)
             r0.Maximum = 0
@@ -300,32 +299,32 @@ Namespace Channels
         ''' 2,000 and 1,000 and the minimums tie, so 2,000 at index 3 stays. 0 to 3 picks 5 at index
         ''' 11. A Maximum at or below 0 picks entry 0.
         ''' </summary>
-        Private Function GetIputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
-            Dim _index As Integer = 0
+        Private Function GetInputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
+            Dim index As Integer = 0
             Me._gainIndex = 0
-            Dim _tempRange As Double
-            Dim _tempRangeT As Double
-            Dim _ActualInput As Range(Of Double)
-            _ActualInput = Me._inputRangeList.Item(0)
-            _tempRange = Math.Abs(_ActualInput.Maximum - _DesiredInputRange.Maximum)
-            _tempRangeT = Math.Abs(_ActualInput.Minimum - _DesiredInputRange.Minimum)
+            Dim cmax As Double
+            Dim cmin As Double
+            Dim closestRange As Range(Of Double)
+            closestRange = Me._inputRangeList.Item(0)
+            cmax = Math.Abs(closestRange.Maximum - _DesiredInputRange.Maximum)
+            cmin = Math.Abs(closestRange.Minimum - _DesiredInputRange.Minimum)
             For Each range As Range(Of Double) In _inputRangeList
-                If _tempRange > Math.Abs(range.Maximum - _DesiredInputRange.Maximum) Then
-                    _ActualInput = range
-                    Me._gainIndex = _index
-                    _tempRange = Math.Abs(_ActualInput.Maximum - _DesiredInputRange.Maximum)
-                    _tempRangeT = Math.Abs(_ActualInput.Minimum - _DesiredInputRange.Minimum)
-                ElseIf _tempRange = Math.Abs(range.Maximum - _DesiredInputRange.Maximum) Then
-                    If _tempRangeT > Math.Abs(range.Minimum - _DesiredInputRange.Minimum) Then
-                        _ActualInput = range
-                        Me._gainIndex = _index
-                        _tempRange = Math.Abs(_ActualInput.Maximum - _DesiredInputRange.Maximum)
-                        _tempRangeT = Math.Abs(_ActualInput.Minimum - _DesiredInputRange.Minimum)
+                If cmax > Math.Abs(range.Maximum - _DesiredInputRange.Maximum) Then
+                    closestRange = range
+                    Me._gainIndex = index
+                    cmax = Math.Abs(closestRange.Maximum - _DesiredInputRange.Maximum)
+                    cmin = Math.Abs(closestRange.Minimum - _DesiredInputRange.Minimum)
+                ElseIf cmax = Math.Abs(range.Maximum - _DesiredInputRange.Maximum) Then
+                    If cmin > Math.Abs(range.Minimum - _DesiredInputRange.Minimum) Then
+                        closestRange = range
+                        Me._gainIndex = index
+                        cmax = Math.Abs(closestRange.Maximum - _DesiredInputRange.Maximum)
+                        cmin = Math.Abs(closestRange.Minimum - _DesiredInputRange.Minimum)
                     End If
                 End If
-                _index = _index + 1
+                index = index + 1
             Next
-            Return _ActualInput
+            Return closestRange
         End Function
 
         ''' <summary>
@@ -337,7 +336,7 @@ Namespace Channels
                 Return _InputRange
             End Get
             Set(ByVal value As Range(Of Double))
-                _InputRange = GetIputRange(value)
+                _InputRange = GetInputRange(value)
             End Set
         End Property
 
@@ -355,13 +354,13 @@ Namespace Channels
 
 
         Private Function GetScanListSize() As Int32
-            Dim _temp As Int32 = 0
+            Dim size As Int32 = 0
             For i As Int32 = 0 To 10 Step 1
                 If Me._Device.Channels(i).Enabled Then
-                    _temp = _temp + 1
+                    size = size + 1
                 End If
             Next
-            Return _temp
+            Return size
         End Function
 
         ''' <summary>
@@ -371,17 +370,17 @@ Namespace Channels
         ''' </summary>
         Private Function GetActualSampleRate(ByVal _DesiredSampleRate As Double) As Double
             If _DesiredSampleRate > 0.0 Then
-                Dim _ScanListSize As Int32 = GetScanListSize()
-                If _ScanListSize > 0 Then
+                Dim scanListSize As Int32 = GetScanListSize()
+                If scanListSize > 0 Then
                     ' Math.Round rounds halves to even. A request below about 0.00035 overflows
                     ' Int32, and the implicit conversion throws OverflowException.
-                    Dim _tempRateCounter As Int32 = Math.Round(CDbl(750000) / _DesiredSampleRate)
-                    If _tempRateCounter < 75 * _ScanListSize Then
-                        _tempRateCounter = 75 * _ScanListSize
-                    ElseIf _tempRateCounter > 65535 Then
-                        _tempRateCounter = 65535
+                    Dim rateCounter As Int32 = Math.Round(CDbl(750000) / _DesiredSampleRate)
+                    If rateCounter < 75 * scanListSize Then
+                        rateCounter = 75 * scanListSize
+                    ElseIf rateCounter > 65535 Then
+                        rateCounter = 65535
                     End If
-                    Return CDbl(750000) / CDbl(_tempRateCounter)
+                    Return CDbl(750000) / CDbl(rateCounter)
                 Else
                     Return 0.0
                 End If

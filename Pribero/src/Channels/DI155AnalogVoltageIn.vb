@@ -46,7 +46,7 @@ Public Class DI155AnalogVoltageIn : Implements IAnalogVoltage, IIn
         Dim range5 As New Range(Of Double)
         range5.Maximum = 50.0
         range5.Minimum = -50.0
-        ' Entries run from ±50 down to ±2.5. GetIputRange stores the list position as _gainIndex,
+        ' Entries run from ±50 down to ±2.5. GetInputRange stores the list position as _gainIndex,
         ' so the order fixes each range's index.
         _inputRangeList.Add(range5)
         Dim range6 As New Range(Of Double)
@@ -140,7 +140,7 @@ Public Class DI155AnalogVoltageIn : Implements IAnalogVoltage, IIn
         Set(ByVal value As Range(Of Double))
             ' Snaps to the nearest listed range. A request of ±7 gives ±6.25 (distance 0.75
             ' against 2 for ±5) and sets _gainIndex to 4.
-            _InputRange = GetIputRange(value)
+            _InputRange = GetInputRange(value)
             _slope = (_InputRange.Maximum - _InputRange.Minimum) / 16384.0
         End Set
     End Property
@@ -255,7 +255,7 @@ Public Class DI155AnalogVoltageIn : Implements IAnalogVoltage, IIn
     ''' <summary>
     ''' Nearest Maximum first, then nearest Minimum; on equal distance the earlier entry is kept.
     ''' </summary>
-    Private Function GetIputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
+    Private Function GetInputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
         Dim index As Integer = 0
         _gainIndex = 0
         Dim closestRange As Range(Of Double) = _inputRangeList.Item(0)

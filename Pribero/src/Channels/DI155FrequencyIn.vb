@@ -52,7 +52,7 @@ Public Class DI155FrequencyIn : Implements IFrequency, IIn
         Dim range10 As New Range(Of Double)
         range10.Maximum = 0
         range10.Minimum = 0
-        ' List order defines _gainIndex, because GetIputRange stores the position of the chosen
+        ' List order defines _gainIndex, because GetInputRange stores the position of the chosen
         ' entry. Inserting or reordering entries changes the index reported for every range after
         ' it.
         _inputRangeList.Add(range10)
@@ -165,7 +165,7 @@ Public Class DI155FrequencyIn : Implements IFrequency, IIn
         Set(ByVal value As Range(Of Double))
             ' Snaps the request to the nearest listed range, so the stored range may differ from
             ' value.
-            _InputRange = GetIputRange(value)
+            _InputRange = GetInputRange(value)
             ' Full scale is 16384 counts. For 0 to 10000 the slope is 10000 / 16384, about 0.61
             ' per count.
             _slope = (_InputRange.Maximum - _InputRange.Minimum) / 16384.0
@@ -295,7 +295,7 @@ Public Class DI155FrequencyIn : Implements IFrequency, IIn
     ''' the request. A request of 0 to 300 picks 0 to 200 (distance 100) over 0 to 500 (distance
     ''' 200) and sets _gainIndex to 6.
     ''' </summary>
-    Private Function GetIputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
+    Private Function GetInputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
         Dim index As Integer = 0
         _gainIndex = 0
         Dim closestRange As Range(Of Double) = _inputRangeList.Item(0)

@@ -193,11 +193,8 @@ Public Class DI145
             ' Leftover replies are drained and discarded so the next command's reply starts clean.
             ' The same drain follows each later command.
             Dim byteCount As Integer = _Connection.Available
-            Dim bytesRead As Integer
             Dim serialBuffer((byteCount) - 1) As Byte
-            bytesRead = _Connection.Read(serialBuffer, 0, byteCount)
-            Dim commandReturnString As String
-            commandReturnString = System.Text.Encoding.ASCII.GetString(serialBuffer)
+            _Connection.Read(serialBuffer, 0, byteCount)
         End If
 
         'return value
@@ -234,8 +231,8 @@ Public Class DI145
         End If
         'Prepare channel counter
         _channelCounter = CInt(750000 / Channels.Item(0).SampleRate)
-        Dim responseText As String = "srate " & _channelCounter & vbCr
-        _Connection.Write(System.Text.Encoding.ASCII.GetBytes(responseText), 0, Len(responseText))
+        Dim commandText As String = "srate " & _channelCounter & vbCr
+        _Connection.Write(System.Text.Encoding.ASCII.GetBytes(commandText), 0, Len(commandText))
 
         'Give time to process response
         Thread.Sleep(100)
@@ -243,11 +240,8 @@ Public Class DI145
         'Clear buffers if any response sent
         If _Connection.Available > 0 Then
             Dim byteCount As Integer = _Connection.Available
-            Dim responseBytesRead As Integer
             Dim serialBuffer((byteCount) - 1) As Byte
-            responseBytesRead = _Connection.Read(serialBuffer, 0, byteCount)
-            Dim commandReturnString As String
-            commandReturnString = System.Text.Encoding.ASCII.GetString(serialBuffer)
+            _Connection.Read(serialBuffer, 0, byteCount)
         End If
 
         'Initialize data buffer!
@@ -262,16 +256,13 @@ Public Class DI145
         'Clear buffers if any response sent
         If _Connection.Available > 0 Then
             Dim byteCount As Integer = _Connection.Available
-            Dim responseBytesRead As Integer
             Dim serialBuffer((byteCount) - 1) As Byte
-            responseBytesRead = _Connection.Read(serialBuffer, 0, byteCount)
-            Dim commandReturnString As String
-            commandReturnString = System.Text.Encoding.ASCII.GetString(serialBuffer)
+            _Connection.Read(serialBuffer, 0, byteCount)
         End If
 
         ' Binary mode is requested only after the ASCII replies to srate have been drained.
-        responseText = "bin" & vbCr
-        _Connection.Write(System.Text.Encoding.ASCII.GetBytes(responseText), 0, Len(responseText))
+        commandText = "bin" & vbCr
+        _Connection.Write(System.Text.Encoding.ASCII.GetBytes(commandText), 0, Len(commandText))
 
         'Give time to process response
         Thread.Sleep(100)
@@ -279,11 +270,8 @@ Public Class DI145
         'Clear buffers if any response sent
         If _Connection.Available > 0 Then
             Dim byteCount As Integer = _Connection.Available
-            Dim responseBytesRead As Integer
             Dim serialBuffer((byteCount) - 1) As Byte
-            responseBytesRead = _Connection.Read(serialBuffer, 0, byteCount)
-            Dim commandReturnString As String
-            commandReturnString = System.Text.Encoding.ASCII.GetString(serialBuffer)
+            _Connection.Read(serialBuffer, 0, byteCount)
         End If
 
         'Initialize pointers
@@ -312,8 +300,7 @@ Public Class DI145
             If responseTimer.ElapsedMilliseconds >= 1000 Then Return StartResultCode.GeneralFailure
 
             If _Connection.Available > 0 Then
-                Dim serialBuffer As Integer
-                serialBuffer = _Connection.Read(responseBuffer, 0, 1)
+                _Connection.Read(responseBuffer, 0, 1)
                 responseString &= System.Text.Encoding.ASCII.GetString(responseBuffer)
                 If responseString = commandString Then
                     captureResponse = True
@@ -356,9 +343,7 @@ Public Class DI145
             Dim serialBuffer() As Byte
             Dim byteCount As Integer = _Connection.Available
             ReDim serialBuffer((byteCount) - 1)
-            Dim bytesRead As Integer = _Connection.Read(serialBuffer, 0, byteCount)
-            Dim commandReturnString As String
-            commandReturnString = System.Text.Encoding.ASCII.GetString(serialBuffer)
+            _Connection.Read(serialBuffer, 0, byteCount)
         End If
     End Sub
 
@@ -557,8 +542,7 @@ Public Class DI145
             For I As Integer = 0 To _Channels.Count - 1 Step 1
                 'Crate new channel to read values from interface (preserves correct syntax)
                 If GetType(DI145AnalogVoltageIn).IsAssignableFrom(_Channels(I).GetType()) Then
-                    Dim channel As New DI145AnalogVoltageIn(Me)
-                    channel = CType(_Channels(I), DI145AnalogVoltageIn)
+                    Dim channel As DI145AnalogVoltageIn = CType(_Channels(I), DI145AnalogVoltageIn)
                     'If enabled, add to list
                     If channel.Enabled Then
                         _scanList.Add(channel)
@@ -578,21 +562,15 @@ Public Class DI145
                         Thread.Sleep(100)
 
                         'Object to check if available
-                        Dim responseByteCount As Integer
                         Dim serialBuffer As Byte()
-                        Dim responseBytesRead As Integer
-                        Dim commandReturnString As String
                         If _Connection.Available > 0 Then
-                            responseByteCount = _Connection.Available
                             ReDim serialBuffer(_Connection.Available)
-                            responseBytesRead = _Connection.Read(serialBuffer, 0, _Connection.Available)
-                            commandReturnString = System.Text.Encoding.ASCII.GetString(serialBuffer)
+                            _Connection.Read(serialBuffer, 0, _Connection.Available)
                         End If
                     End If
                     'Default to digital channel if supported is found
                 ElseIf GetType(DI145DigitalIn).IsAssignableFrom(_Channels(I).GetType()) Then
-                    Dim channel As New DI145DigitalIn(New DI145)
-                    channel = CType(_Channels(I), DI145DigitalIn)
+                    Dim channel As DI145DigitalIn = CType(_Channels(I), DI145DigitalIn)
                     'If enabled, add to list
                     If channel.Enabled Then
                         'Enable digital Channel
@@ -610,15 +588,10 @@ Public Class DI145
                             'Give time to process response
                             Thread.Sleep(100)
                             'Object to check if available
-                            Dim responseByteCount As Integer
                             Dim serialBuffer As Byte()
-                            Dim responseBytesRead As Integer
-                            Dim commandReturnString As String
                             If _Connection.Available > 0 Then
-                                responseByteCount = _Connection.Available
                                 ReDim serialBuffer(_Connection.Available)
-                                responseBytesRead = _Connection.Read(serialBuffer, 0, _Connection.Available)
-                                commandReturnString = System.Text.Encoding.ASCII.GetString(serialBuffer)
+                                _Connection.Read(serialBuffer, 0, _Connection.Available)
                             End If
                         End If
                     End If

@@ -41,7 +41,7 @@ Namespace Devices
         Private _currentWrapCount As Integer = 0
         ''' <summary>Number of times the buffer was wrapped at the head index at the previous read, offset by -1</summary>
         Private _previousWrapCount As Integer = 0
-        Private _avaialableScans As Integer = 0
+        Private _availableScans As Integer = 0
         ''' <summary>
         ''' The threshold, in scans, for raising NewData.
         ''' </summary>
@@ -126,7 +126,7 @@ Namespace Devices
             _Description = ""
             _Running = False
             _acquiring = False
-            _avaialableScans = 0
+            _availableScans = 0
             _newDataMinimum = 0
 
         End Sub
@@ -243,7 +243,7 @@ Namespace Devices
             _headIndex = 0
             ' Set the global counters to zero
             _InterleavedTailIndex = 0
-            _avaialableScans = 0
+            _availableScans = 0
             _PreviousWrapCount = 0
             _CurrentWrapCount = 0
             _asciData = ""
@@ -278,7 +278,7 @@ Namespace Devices
             If _Connection.Available > 0 Then
                 Dim temp As Integer = _Connection.Available
                 Dim tempBuffer(temp - 1) As Byte
-                Dim numRead As Integer = _Connection.Read(tempBuffer, 0, temp)
+                _Connection.Read(tempBuffer, 0, temp)
                 Dim textRead As String = System.Text.Encoding.ASCII.GetString(tempBuffer)
             End If
             ' Initialize data buffer size based on new lastscan value
@@ -294,7 +294,7 @@ Namespace Devices
             If _Connection.Available > 0 Then
                 Dim temp As Integer = _Connection.Available
                 Dim tempBuffer(temp - 1) As Byte
-                Dim numRead As Integer = _Connection.Read(tempBuffer, 0, temp)
+                _Connection.Read(tempBuffer, 0, temp)
                 Dim textRead As String = System.Text.Encoding.ASCII.GetString(tempBuffer)
             End If
             ' Set binary mode
@@ -304,7 +304,7 @@ Namespace Devices
             If _Connection.Available > 0 Then
                 Dim temp As Integer = _Connection.Available
                 Dim tempBuffer(temp - 1) As Byte
-                Dim numRead As Integer = _Connection.Read(tempBuffer, 0, temp)
+                _Connection.Read(tempBuffer, 0, temp)
                 Dim textRead As String = System.Text.Encoding.ASCII.GetString(tempBuffer)
             End If
 
@@ -312,7 +312,7 @@ Namespace Devices
             _headIndex = 0
             _InterleavedTailIndex = 0
             _CurrentWrapCount = 0
-            _avaialableScans = 0
+            _availableScans = 0
 
             ' Send start command to devie, do not read this
             asciiString = "start" + vbCr
@@ -334,7 +334,7 @@ Namespace Devices
                 If sw.ElapsedMilliseconds >= 1000 Then Return StartResultCode.GeneralFailure
                 'Stop reading when the EndScanList string is received
                 If _Connection.Available > 0 Then
-                    Dim temp As Integer = _Connection.Read(readBuffer, 0, 1)
+                    _Connection.Read(readBuffer, 0, 1)
                     asciiData = asciiData & System.Text.Encoding.ASCII.GetString(readBuffer)
                     ' Check for termination string
                     If asciiData = asciiString Then
@@ -391,21 +391,17 @@ Namespace Devices
             Implements IDevice.GetInterleavedData
             Dim totalScansCopied As Integer
             Dim channelsToCopy As Integer
-            Dim activeTailWrapCount As Integer
             Dim availableScans As Integer
             Dim scansToCopy As Integer
             Dim localIndexOffset As Integer
             Dim localtailIndex As Integer
             Dim buffIndex As Integer
-            Dim alloutTimeout As Integer
 
             Try
                 totalScansCopied = 0
                 availableScans = scans
                 channelsToCopy = 0
                 scansToCopy = 0
-                activeTailWrapCount = 0
-                alloutTimeout = 0
                 buffIndex = offset
                 While availableScans > 0
                     ' Estimate how many scans are available to read without data loss
@@ -419,7 +415,6 @@ Namespace Devices
                         System.Threading.Thread.Sleep(50)
                         System.Windows.Forms.Application.DoEvents()
                         localtailIndex = 0
-                        alloutTimeout = alloutTimeout + 1
                     Else
                         ' Data available, copy this data and interleave it into the buffer using the buffIndex to load data into the buffer array
                         SyncLock _DataBuffer.SyncRoot
@@ -430,7 +425,6 @@ Namespace Devices
                             Else
                                 channelsToCopy = scansToCopy
                             End If
-                            activeTailWrapCount = activeTailWrapCount + 1
                             ' Copy data, work carefully with interleave wrapping offsets and check for buffer wraps
                             ' Case 1: tail close to the end of the data buffer when wrap occus
                             If _interleavedTailIndex + channelsToCopy * _channelsEnabled > 1000000 * _channelsEnabled Then
@@ -637,7 +631,7 @@ Namespace Devices
                         ' Clear any left over text
                         If _Connection.Available > 0 Then
                             Dim tempBuffer(_Connection.Available) As Byte
-                            Dim numRead As Integer = _Connection.Read(tempBuffer, 0, _Connection.Available)
+                            _Connection.Read(tempBuffer, 0, _Connection.Available)
                             Dim textRead As String = System.Text.Encoding.ASCII.GetString(tempBuffer)
                         End If
                         lastScan += 1
@@ -655,7 +649,7 @@ Namespace Devices
                         ' Clear any left over text
                         If _Connection.Available > 0 Then
                             Dim tempBuffer(_Connection.Available) As Byte
-                            Dim numRead As Integer = _Connection.Read(tempBuffer, 0, _Connection.Available)
+                            _Connection.Read(tempBuffer, 0, _Connection.Available)
                             Dim textRead As String = System.Text.Encoding.ASCII.GetString(tempBuffer)
                         End If
                         lastScan += 1
@@ -677,7 +671,7 @@ Namespace Devices
                         ' Clear any left over text
                         If _Connection.Available > 0 Then
                             Dim tempBuffer(_Connection.Available) As Byte
-                            Dim numRead As Integer = _Connection.Read(tempBuffer, 0, _Connection.Available)
+                            _Connection.Read(tempBuffer, 0, _Connection.Available)
                             Dim textRead As String = System.Text.Encoding.ASCII.GetString(tempBuffer)
                         End If
                         lastScan += 1
@@ -694,7 +688,7 @@ Namespace Devices
                         ' Clear any left over text
                         If _Connection.Available > 0 Then
                             Dim tempBuffer(_Connection.Available) As Byte
-                            Dim numRead As Integer = _Connection.Read(tempBuffer, 0, _Connection.Available)
+                            _Connection.Read(tempBuffer, 0, _Connection.Available)
                             Dim textRead As String = System.Text.Encoding.ASCII.GetString(tempBuffer)
                         End If
                         lastScan += 1
@@ -753,16 +747,16 @@ Namespace Devices
                 End If
 
                 ' Update global count to returned value
-                _avaialableScans = _dataQueue.Count
+                _availableScans = _dataQueue.Count
             End If
 
             ' With NewDataMinimum at 0, the event is raised even when the queue is empty.
             If _dataQueue.Count >= _newDataMinimum Then
                 newDataArgs.ChannelsEnabled = _channelsEnabled
-                newDataArgs.Scans = _avaialableScans
+                newDataArgs.Scans = _availableScans
                 RaiseEvent NewData(Me, newDataArgs)
             End If
-            Return _avaialableScans
+            Return _availableScans
 
         End Function
         ''' <summary>
@@ -944,11 +938,11 @@ Namespace Devices
                     End SyncLock
                     ' Scans are counted and NewData raised after the lock is released. With
                     ' NewDataMinimum at 0, every decoded batch raises NewData.
-                    _avaialableScans = CalculateAvailableScans()
+                    _availableScans = CalculateAvailableScans()
                     ' Raise the new data event only if scans exceeds minimum value
-                    If _avaialableScans >= _newDataMinimum Then
+                    If _availableScans >= _newDataMinimum Then
                         newDataArgs.ChannelsEnabled = _channelsEnabled
-                        newDataArgs.Scans = _avaialableScans
+                        newDataArgs.Scans = _availableScans
                         RaiseEvent NewData(Me, newDataArgs)
                     End If
                     ' The return value counts values decoded, not scans or bytes.
@@ -1013,7 +1007,6 @@ Namespace Devices
         ''' </remarks>
         Private Function CalculateCalConstants(scanList As List(Of IChannel)) As Integer
             Dim response As Integer = 0
-            Dim returnArray As String()
             ' Set the command string
             Dim commandString As String = "calrng" + vbCr
             Dim sw As New Stopwatch()

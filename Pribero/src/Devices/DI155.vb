@@ -31,7 +31,7 @@ Namespace Devices
         Friend _interleavedTailIndex As Integer = 0
         Private _currentWrapCount As Integer = 0
         Private _previousWrapCount As Integer = 0
-        Private _avaialableScans As Integer = 0
+        Private _availableScans As Integer = 0
         Private _newDataMinimum As Integer = 0
         Private _scanList As List(Of IChannel)
         Private _gainList As Double()
@@ -89,7 +89,7 @@ Namespace Devices
             ' In initial condition, we are not acquiring data
             _acquiring = False
             ' And no scans are available
-            _avaialableScans = 0
+            _availableScans = 0
             ' By default call new data only when new data is available
             _newDataMinimum = 0
         End Sub
@@ -190,7 +190,7 @@ Namespace Devices
             ' and set all buffers and counters to 0
             _headIndex = 0
             _interleavedTailIndex = 0
-            _avaialableScans = 0
+            _availableScans = 0
             _currentWrapCount = 0
             _previousWrapCount = 0
             _asciData = ""
@@ -198,7 +198,6 @@ Namespace Devices
 
             ' Derive the sample rate and other constants from scan list
             Dim derivedScanRate As Double
-            Dim x As Integer
             Dim buffer As Byte()
             Dim sw As System.Diagnostics.Stopwatch
             Dim sr As String
@@ -216,9 +215,7 @@ Namespace Devices
                 ' decoded as samples once binary mode starts.
                 Dim count As Integer = _Connection.Available
                 Dim junk(count - 1) As Byte
-                Dim result1 As Integer
-                result1 = _Connection.Read(junk, 0, count)
-                Dim temp As String = System.Text.Encoding.ASCII.GetString(junk)
+                _Connection.Read(junk, 0, count)
             End If
 
             ' Change number of channels
@@ -233,9 +230,7 @@ Namespace Devices
             If _Connection.Available > 0 Then
                 Dim count As Integer = _Connection.Available
                 Dim junk(count - 1) As Byte
-                Dim result1 As Integer
-                result1 = _Connection.Read(junk, 0, count)
-                Dim temp As String = System.Text.Encoding.ASCII.GetString(junk)
+                _Connection.Read(junk, 0, count)
             End If
             ' The scan list is written before the rate because the rate uses its entry count. That
             ' count replaces the enabled count from DeriveSampleRate, so an enabled digital output
@@ -255,9 +250,7 @@ Namespace Devices
             If _Connection.Available > 0 Then
                 Dim count As Integer = _Connection.Available
                 Dim junk(count - 1) As Byte
-                Dim result1 As Integer
-                result1 = _Connection.Read(junk, 0, count)
-                Dim temp As String = System.Text.Encoding.ASCII.GetString(junk)
+                _Connection.Read(junk, 0, count)
             End If
 
             ' Set up the data buffer; it depends on the channel enables
@@ -272,9 +265,7 @@ Namespace Devices
             If _Connection.Available > 0 Then
                 Dim count As Integer = _Connection.Available
                 Dim junk(count - 1) As Byte
-                Dim result1 As Integer
-                result1 = _Connection.Read(junk, 0, count)
-                Dim temp As String = System.Text.Encoding.ASCII.GetString(junk)
+                _Connection.Read(junk, 0, count)
             End If
 
             ' Go to binary mode
@@ -288,16 +279,14 @@ Namespace Devices
             If _Connection.Available > 0 Then
                 Dim count As Integer = _Connection.Available
                 Dim junk(count - 1) As Byte
-                Dim result1 As Integer
-                result1 = _Connection.Read(junk, 0, count)
-                Dim temp As String = System.Text.Encoding.ASCII.GetString(junk)
+                _Connection.Read(junk, 0, count)
             End If
 
             ' Empty the data buffer
             _headIndex = 0
             _interleavedTailIndex = 0
             _currentWrapCount = 0
-            _avaialableScans = 0
+            _availableScans = 0
 
             ' Put device in 'start' mode
             Dim startCommand As String
@@ -321,7 +310,7 @@ Namespace Devices
                     ' The echo is read one byte at a time so that no byte following it is consumed
                     ' here. _acquiring is set only after the match, so while it is False OnNewData
                     ' leaves these bytes alone.
-                    x = _Connection.Read(buffer, 0, 1)
+                    _Connection.Read(buffer, 0, 1)
                     sr += System.Text.Encoding.ASCII.GetString(buffer)
                     If sr = startCommand Then flag = True
 
@@ -382,7 +371,7 @@ Namespace Devices
                 Dim copyLength As Integer = 0
                 Dim blocksCopied As Integer = 0
                 Dim blocksWaited As Integer = 0
-                Dim _offset As Integer = offset
+                Dim bufferOffset As Integer = offset
                 ' The loop ends only when all requested scans are copied or an exception is
                 ' caught. While nothing is available it polls every 50 ms.
                 While scansRemaining > 0
@@ -421,29 +410,29 @@ Namespace Devices
                                 ' and the tail becomes 10.
                                 Dim toBufferEnd As Integer = (1000000 * _channelsEnabled) - _interleavedTailIndex
 
-                                System.Array.Copy(_DataBuffer, _interleavedTailIndex, buffer, _offset, toBufferEnd)
+                                System.Array.Copy(_DataBuffer, _interleavedTailIndex, buffer, bufferOffset, toBufferEnd)
 
-                                _offset = _offset + toBufferEnd
+                                bufferOffset = bufferOffset + toBufferEnd
 
-                                System.Array.Copy(_DataBuffer, 0, buffer, _offset, copyGroup * _channelsEnabled - toBufferEnd)
+                                System.Array.Copy(_DataBuffer, 0, buffer, bufferOffset, copyGroup * _channelsEnabled - toBufferEnd)
 
                                 _interleavedTailIndex = copyGroup * _channelsEnabled - toBufferEnd
                                 _previousWrapCount = _currentWrapCount
-                                _offset = _offset + (copyGroup * _channelsEnabled - toBufferEnd)
+                                bufferOffset = bufferOffset + (copyGroup * _channelsEnabled - toBufferEnd)
                             ElseIf _interleavedTailIndex + copyGroup * _channelsEnabled = (1000000 * _channelsEnabled) Then
                                 'This condition occurs only when all scans are available
                                 'Essentially copy all of the data from the end of the buffer
                                 'To the beginning of the buffer.
-                                System.Array.Copy(_DataBuffer, _interleavedTailIndex, buffer, _offset, copyGroup * _channelsEnabled)
+                                System.Array.Copy(_DataBuffer, _interleavedTailIndex, buffer, bufferOffset, copyGroup * _channelsEnabled)
 
                                 _interleavedTailIndex = 0
                                 _previousWrapCount = _currentWrapCount
-                                _offset = _offset + copyGroup * _channelsEnabled
+                                bufferOffset = bufferOffset + copyGroup * _channelsEnabled
                             Else ' No wrap condition present
                                 ' Copy from the tail to the end of buffer
-                                System.Array.Copy(_DataBuffer, _interleavedTailIndex, buffer, _offset, copyGroup * _channelsEnabled)
+                                System.Array.Copy(_DataBuffer, _interleavedTailIndex, buffer, bufferOffset, copyGroup * _channelsEnabled)
                                 _interleavedTailIndex = _interleavedTailIndex + copyGroup * _channelsEnabled
-                                _offset = _offset + copyGroup * _channelsEnabled
+                                bufferOffset = bufferOffset + copyGroup * _channelsEnabled
                                 If _previousWrapCount + 1 < _currentWrapCount Then
                                     If _headIndex > _interleavedTailIndex Then
                                         _previousWrapCount = _currentWrapCount
@@ -603,9 +592,7 @@ Namespace Devices
                         ' Added this statement to clean out any buffer data
                         If _Connection.Available > 0 Then
                             Dim junk(0 To _Connection.Available) As Byte
-                            Dim result1 As Integer
-                            result1 = _Connection.Read(junk, 0, _Connection.Available)
-                            Dim temp As String = System.Text.Encoding.ASCII.GetString(junk)
+                            _Connection.Read(junk, 0, _Connection.Available)
                         End If
                         nphysical += 1
                     End If
@@ -621,9 +608,7 @@ Namespace Devices
                         ' Added this statement to clean out any buffer data
                         If _Connection.Available > 0 Then
                             Dim junk(0 To _Connection.Available) As Byte
-                            Dim result1 As Integer
-                            result1 = _Connection.Read(junk, 0, _Connection.Available)
-                            Dim temp As String = System.Text.Encoding.ASCII.GetString(junk)
+                            _Connection.Read(junk, 0, _Connection.Available)
                         End If
                         nphysical += 1
                     End If
@@ -644,9 +629,7 @@ Namespace Devices
                         ' Added this statement to clean out any buffer data
                         If _Connection.Available > 0 Then
                             Dim junk(0 To _Connection.Available) As Byte
-                            Dim result1 As Integer
-                            result1 = _Connection.Read(junk, 0, _Connection.Available)
-                            Dim temp As String = System.Text.Encoding.ASCII.GetString(junk)
+                            _Connection.Read(junk, 0, _Connection.Available)
                         End If
                         nphysical += 1
                     End If
@@ -662,9 +645,7 @@ Namespace Devices
                         ' Added this statement to clean out any buffer data
                         If _Connection.Available > 0 Then
                             Dim junk(0 To _Connection.Available) As Byte
-                            Dim result1 As Integer
-                            result1 = _Connection.Read(junk, 0, _Connection.Available)
-                            Dim temp As String = System.Text.Encoding.ASCII.GetString(junk)
+                            _Connection.Read(junk, 0, _Connection.Available)
                         End If
                         nphysical += 1
                     End If
@@ -674,7 +655,7 @@ Namespace Devices
         End Function
 
         Private Function ProcessAscData() As Integer
-            Return _avaialableScans
+            Return _availableScans
         End Function
 
         ' This function processes binary data.
@@ -689,7 +670,6 @@ Namespace Devices
             Dim i As Integer
             Dim newBytes As Integer ' the number of samples to read
             Dim newscans As Integer ' the number of scans to read
-            Dim maxcounts As Integer
             Dim sample As Integer
             ' Each sample is two bytes, and only whole scans are read. For example, 2 channels
             ' with 37 bytes waiting gives 9 scans, 18 samples and a 36-byte read, leaving 1 byte
@@ -700,12 +680,8 @@ Namespace Devices
             ' is returned.
             newBytes = newscans * _channelsEnabled
 
-            maxcounts = System.Linq.Enumerable.Count(_DataBuffer) - _headIndex
-            ' Does not seem to be used
-            Dim v As Integer
-            Dim v1 As Integer
-            v = 0
-            v1 = _headIndex
+            Dim writeIndex As Integer
+            writeIndex = _headIndex
             sample = 0
 
             Try
@@ -721,19 +697,19 @@ Namespace Devices
                         _Connection.Read(nextbytes, 0, 2 * newBytes)
                         ' Process each byte of the index
                         For i = 0 To (newBytes - 1) * 2 Step 2
-                            ' A scan starts where v1 is a multiple of _channelsEnabled. If bit 0
+                            ' A scan starts where writeIndex is a multiple of _channelsEnabled. If bit 0
                             ' of the first byte of a scan is set, Gap is raised with the
                             ' interleaved buffer position. Gap handlers run inside the SyncLock,
                             ' so they must not wait on a thread that needs this lock.
-                            If ((v1 Mod _channelsEnabled = 0) AndAlso ((nextbytes(i) Mod 2) = 1)) Then
-                                eGap.Position = v1
+                            If ((writeIndex Mod _channelsEnabled = 0) AndAlso ((nextbytes(i) Mod 2) = 1)) Then
+                                eGap.Position = writeIndex
                                 RaiseEvent Gap(Me, eGap)
                             End If
-                            ' _scanList(v1 Mod _channelsEnabled) names the right channel only if
+                            ' _scanList(writeIndex Mod _channelsEnabled) names the right channel only if
                             ' the stream starts at scan-list entry 0 and the write position stays
                             ' a multiple of _channelsEnabled. The buffer length is a multiple of
                             ' _channelsEnabled, so wrapping keeps that alignment.
-                            sample = _scanList(v1 Mod _channelsEnabled).Number()
+                            sample = _scanList(writeIndex Mod _channelsEnabled).Number()
                             ' If we are pointing to an analog channel
                             ' the channel points are translated from actual
                             ' physical channels
@@ -743,81 +719,81 @@ Namespace Devices
                             If TypeOf _Channels(sample) Is DI155AnalogVoltageIn Then
                                 ' Bit 0 of both bytes is masked off before the bytes are combined,
                                 ' so it never reaches the stored value.
-                                _DataBuffer(v1) = CType(((((nextbytes(i + 1) And 254) << 6) Or ((nextbytes(i) And 254) >> 1)) - 8192), Short)
-                                ' Per-channel buffers are indexed by scan number, v1 \
+                                _DataBuffer(writeIndex) = CType(((((nextbytes(i + 1) And 254) << 6) Or ((nextbytes(i) And 254) >> 1)) - 8192), Short)
+                                ' Per-channel buffers are indexed by scan number, writeIndex \
                                 ' _channelsEnabled, and the channel head is left one past the scan
                                 ' just written.
-                                CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._channelBuffer(v1 \ _channelsEnabled) = _DataBuffer(v1)
-                                CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._headIndex = ((v1 \ _channelsEnabled) + 1) Mod 1000000
+                                CType(_Channels(sample), Pribero.Channels.DI155AnalogVoltageIn)._channelBuffer(writeIndex \ _channelsEnabled) = _DataBuffer(writeIndex)
+                                CType(_Channels(sample), Pribero.Channels.DI155AnalogVoltageIn)._headIndex = ((writeIndex \ _channelsEnabled) + 1) Mod 1000000
                                 ' When the channel head reaches its tail, the tail is pushed one
                                 ' place ahead, dropping the oldest sample.
-                                If CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._tailIndex = CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._headIndex Then
-                                    CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._tailIndex += 1
-                                    If CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._tailIndex >= 1000000 Then
-                                        CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._tailIndex = 0
+                                If CType(_Channels(sample), Pribero.Channels.DI155AnalogVoltageIn)._tailIndex = CType(_Channels(sample), Pribero.Channels.DI155AnalogVoltageIn)._headIndex Then
+                                    CType(_Channels(sample), Pribero.Channels.DI155AnalogVoltageIn)._tailIndex += 1
+                                    If CType(_Channels(sample), Pribero.Channels.DI155AnalogVoltageIn)._tailIndex >= 1000000 Then
+                                        CType(_Channels(sample), Pribero.Channels.DI155AnalogVoltageIn)._tailIndex = 0
                                     End If
                                 End If
-                                v1 = v1 + 1
+                                writeIndex = writeIndex + 1
                                 ' The interleaved buffer wraps here. _currentWrapCount lets
                                 ' CalculateAvailableScans tell a full buffer from an empty one
                                 ' when head and tail are equal.
-                                If v1 >= _DataBuffer.Length Then
-                                    v1 = 0
+                                If writeIndex >= _DataBuffer.Length Then
+                                    writeIndex = 0
                                     _currentWrapCount = _currentWrapCount + 1
                                 End If
-                                CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._currentWrapCount = _currentWrapCount + If(v1 > 0 AndAlso CType(_Channels(sample), PribeRo.Channels.DI155AnalogVoltageIn)._headIndex = 0, 1, 0)
+                                CType(_Channels(sample), Pribero.Channels.DI155AnalogVoltageIn)._currentWrapCount = _currentWrapCount + If(writeIndex > 0 AndAlso CType(_Channels(sample), Pribero.Channels.DI155AnalogVoltageIn)._headIndex = 0, 1, 0)
                             ElseIf TypeOf _Channels(sample) Is DI155DigitalIn Then
                                 ' If we are pointing to a digital channel
-                                _DataBuffer(v1) = CType(((nextbytes(i + 1) And 30) Or ((nextbytes(i) And 128) >> 7)), Short)
-                                CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._channelBuffer(v1 \ _channelsEnabled) = _DataBuffer(v1)
-                                CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._headIndex = ((v1 \ _channelsEnabled) + 1) Mod 1000000
-                                If CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._tailIndex = CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._headIndex Then
-                                    CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._tailIndex += 1
-                                    If CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._tailIndex >= 1000000 Then
-                                        CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._tailIndex = 0
+                                _DataBuffer(writeIndex) = CType(((nextbytes(i + 1) And 30) Or ((nextbytes(i) And 128) >> 7)), Short)
+                                CType(_Channels(sample), Pribero.Channels.DI155DigitalIn)._channelBuffer(writeIndex \ _channelsEnabled) = _DataBuffer(writeIndex)
+                                CType(_Channels(sample), Pribero.Channels.DI155DigitalIn)._headIndex = ((writeIndex \ _channelsEnabled) + 1) Mod 1000000
+                                If CType(_Channels(sample), Pribero.Channels.DI155DigitalIn)._tailIndex = CType(_Channels(sample), Pribero.Channels.DI155DigitalIn)._headIndex Then
+                                    CType(_Channels(sample), Pribero.Channels.DI155DigitalIn)._tailIndex += 1
+                                    If CType(_Channels(sample), Pribero.Channels.DI155DigitalIn)._tailIndex >= 1000000 Then
+                                        CType(_Channels(sample), Pribero.Channels.DI155DigitalIn)._tailIndex = 0
                                     End If
                                 End If
-                                v1 = v1 + 1
-                                If v1 >= _DataBuffer.Length Then
-                                    v1 = 0
+                                writeIndex = writeIndex + 1
+                                If writeIndex >= _DataBuffer.Length Then
+                                    writeIndex = 0
                                     _currentWrapCount = _currentWrapCount + 1
                                 End If
-                                CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._currentWrapCount = _currentWrapCount + If(v1 > 0 AndAlso CType(_Channels(sample), PribeRo.Channels.DI155DigitalIn)._headIndex = 0, 1, 0)
+                                CType(_Channels(sample), Pribero.Channels.DI155DigitalIn)._currentWrapCount = _currentWrapCount + If(writeIndex > 0 AndAlso CType(_Channels(sample), Pribero.Channels.DI155DigitalIn)._headIndex = 0, 1, 0)
                             ElseIf TypeOf _Channels(sample) Is DI155CounterIn Then
-                                _DataBuffer(v1) = CType(((nextbytes(i + 1) And 254) << 6) Or (CByte((nextbytes(i) >> 1)) And 127), Short)
-                                CType(_Channels(sample), DI155CounterIn)._channelBuffer(v1 \ _channelsEnabled) = _DataBuffer(v1)
-                                CType(_Channels(sample), DI155CounterIn)._headIndex = ((v1 \ _channelsEnabled) + 1) Mod 1000000
+                                _DataBuffer(writeIndex) = CType(((nextbytes(i + 1) And 254) << 6) Or (CByte((nextbytes(i) >> 1)) And 127), Short)
+                                CType(_Channels(sample), DI155CounterIn)._channelBuffer(writeIndex \ _channelsEnabled) = _DataBuffer(writeIndex)
+                                CType(_Channels(sample), DI155CounterIn)._headIndex = ((writeIndex \ _channelsEnabled) + 1) Mod 1000000
                                 If CType(_Channels(sample), DI155CounterIn)._tailIndex = CType(_Channels(sample), DI155CounterIn)._headIndex Then
                                     CType(_Channels(sample), DI155CounterIn)._tailIndex += 1
                                     If CType(_Channels(sample), DI155CounterIn)._tailIndex >= 1000000 Then
                                         CType(_Channels(sample), DI155CounterIn)._tailIndex = 0
                                     End If
                                 End If
-                                v1 = v1 + 1
-                                If v1 >= _DataBuffer.Length Then
-                                    v1 = 0
+                                writeIndex = writeIndex + 1
+                                If writeIndex >= _DataBuffer.Length Then
+                                    writeIndex = 0
                                     _currentWrapCount = _currentWrapCount + 1
                                 End If
-                                CType(_Channels(sample), DI155CounterIn)._currentWrapCount = _currentWrapCount + If(v1 > 0 AndAlso CType(_Channels(sample), DI155CounterIn)._headIndex = 0, 1, 0)
+                                CType(_Channels(sample), DI155CounterIn)._currentWrapCount = _currentWrapCount + If(writeIndex > 0 AndAlso CType(_Channels(sample), DI155CounterIn)._headIndex = 0, 1, 0)
                             ElseIf TypeOf _Channels(sample) Is DI155FrequencyIn Then
-                                _DataBuffer(v1) = CType(((nextbytes(i + 1) And 254) << 6) Or (CByte((nextbytes(i) >> 1)) And 127), Short)
-                                CType(_Channels(sample), DI155FrequencyIn)._channelBuffer(v1 \ _channelsEnabled) = _DataBuffer(v1)
-                                CType(_Channels(sample), DI155FrequencyIn)._headIndex = ((v1 \ _channelsEnabled) + 1) Mod 1000000
+                                _DataBuffer(writeIndex) = CType(((nextbytes(i + 1) And 254) << 6) Or (CByte((nextbytes(i) >> 1)) And 127), Short)
+                                CType(_Channels(sample), DI155FrequencyIn)._channelBuffer(writeIndex \ _channelsEnabled) = _DataBuffer(writeIndex)
+                                CType(_Channels(sample), DI155FrequencyIn)._headIndex = ((writeIndex \ _channelsEnabled) + 1) Mod 1000000
                                 If CType(_Channels(sample), DI155FrequencyIn)._tailIndex = CType(_Channels(sample), DI155FrequencyIn)._headIndex Then
                                     CType(_Channels(sample), DI155FrequencyIn)._tailIndex += 1
                                     If CType(_Channels(sample), DI155FrequencyIn)._tailIndex >= 1000000 Then
                                         CType(_Channels(sample), DI155FrequencyIn)._tailIndex = 0
                                     End If
                                 End If
-                                v1 = v1 + 1
-                                If v1 >= _DataBuffer.Length Then
-                                    v1 = 0
+                                writeIndex = writeIndex + 1
+                                If writeIndex >= _DataBuffer.Length Then
+                                    writeIndex = 0
                                     _currentWrapCount = _currentWrapCount + 1
                                 End If
-                                CType(_Channels(sample), DI155FrequencyIn)._currentWrapCount = _currentWrapCount + If(v1 > 0 AndAlso CType(_Channels(sample), DI155FrequencyIn)._headIndex = 0, 1, 0)
+                                CType(_Channels(sample), DI155FrequencyIn)._currentWrapCount = _currentWrapCount + If(writeIndex > 0 AndAlso CType(_Channels(sample), DI155FrequencyIn)._headIndex = 0, 1, 0)
                             End If
                         Next
-                        _headIndex = v1
+                        _headIndex = writeIndex
 
                         ' When the writer has reached the reader's position, the interleaved tail
                         ' is pushed one scan ahead, so the oldest data is overwritten.
@@ -829,18 +805,18 @@ Namespace Devices
                         End If
                     End SyncLock
                     ' Calculate the available scans.
-                    _avaialableScans = CalculateAvailableScans()
+                    _availableScans = CalculateAvailableScans()
                     ' Notify that we have additional data available
                     ' But only if the number of available scans is larger
                     ' than the NewDataMin property.
 
                     ' Notify the triggered events
-                    If _avaialableScans >= _newDataMinimum Then
+                    If _availableScans >= _newDataMinimum Then
                         ' NewData is raised on the thread that delivered the connection's NewData
                         ' event, after the lock is released. With NewDataMinimum at 0 it fires for
                         ' every decoded batch.
                         eNewdata.ChannelsEnabled = _channelsEnabled
-                        eNewdata.Scans = _avaialableScans
+                        eNewdata.Scans = _availableScans
                         RaiseEvent NewData(Me, eNewdata)
                     End If
                     Return newBytes
@@ -860,17 +836,17 @@ Namespace Devices
         ''' _channelsEnabled is negative.
         ''' </summary>
         Private Function CalculateAvailableScans() As Integer
-            Dim h0 As Integer
+            Dim tailWrapCount As Integer
             If _channelsEnabled = 0 Then Return 0
             If _channelsEnabled < 0 Then Return -1
-            h0 = _previousWrapCount
-            If h0 = _currentWrapCount Then
+            tailWrapCount = _previousWrapCount
+            If tailWrapCount = _currentWrapCount Then
                 Return ((_headIndex - _interleavedTailIndex) \ _channelsEnabled)
             Else
-                If (h0 < _currentWrapCount - 1) Then
+                If (tailWrapCount < _currentWrapCount - 1) Then
                     Return 1000000
                 Else
-                    If (h0 < _currentWrapCount) Then
+                    If (tailWrapCount < _currentWrapCount) Then
                         If (_headIndex >= _interleavedTailIndex) Then
                             Return 1000000
                         Else
