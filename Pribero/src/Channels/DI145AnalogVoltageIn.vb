@@ -41,9 +41,8 @@ Public Class DI145AnalogVoltageIn
 #Region "Constructors"
   Public Sub New(ByVal device As IDevice)
     _channelQueue = New Queue
-    ' The VB bound is the upper index, so this gives 1,000,000 elements. The literal 1000000 in
-    ' GetData and CalculateAvailablePoints has to change with it.
-    _channelBuffer = New Int16(999999) {}
+    ' The VB bound is the upper index, so this gives DEFAULT_DATA_BUFFER_SIZE elements.
+    _channelBuffer = New Int16(Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - 1) {}
     _headIndex = 0
     _tailIndex = 0
 
@@ -272,10 +271,10 @@ Public Class DI145AnalogVoltageIn
             End If
 
             'Check for wrap condition at end of buffer
-            If _tailIndex + currentWrapSize > 1000000 Then
+            If _tailIndex + currentWrapSize > Connections.Constants.DEFAULT_DATA_BUFFER_SIZE Then
 
               'Buffer will wrap, adjust transfer accordingly
-              transferSize = 1000000 - _tailIndex
+              transferSize = Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - _tailIndex
 
               'Copy from buffer to end of user buffer
               Array.Copy(_channelBuffer, _tailIndex, buffer, readIndex, transferSize)
@@ -293,7 +292,7 @@ Public Class DI145AnalogVoltageIn
               ' The read has wrapped, so the reader is now in the same lap as the writer.
               _previousWrapCount = _currentWrapCount
 
-            ElseIf _tailIndex + currentWrapSize = 1000000 Then
+            ElseIf _tailIndex + currentWrapSize = Connections.Constants.DEFAULT_DATA_BUFFER_SIZE Then
 
               'Copy from buffer to end of user buffer
               Array.Copy(_channelBuffer, _tailIndex, buffer, readIndex, currentWrapSize)
@@ -370,14 +369,14 @@ Public Class DI145AnalogVoltageIn
         points = _headIndex - _tailIndex
 
       Case Is < _currentWrapCount - 1
-        points = 1000000
+        points = Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
 
       Case Is < _currentWrapCount
         If _headIndex >= _tailIndex Then
-          points = 1000000
+          points = Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
 
         Else
-          points = 1000000 - (_tailIndex - _headIndex)
+          points = Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - (_tailIndex - _headIndex)
         End If
 
       Case Else

@@ -41,7 +41,7 @@ Public Class DI145DigitalIn
   Public Sub New(ByVal device As IDevice)
 
         '   Create a context to save the user context
-        _channelBuffer = New Int16(999999) {}
+        _channelBuffer = New Int16(Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - 1) {}
         _headIndex = 0
         _tailIndex = 0
 
@@ -198,9 +198,9 @@ Public Class DI145DigitalIn
                         End If
 
                         'Check for wrap condition at end of buffer
-                        If _tailIndex + currentWrapSize > 1000000 Then
+                        If _tailIndex + currentWrapSize > Connections.Constants.DEFAULT_DATA_BUFFER_SIZE Then
                             'Buffer will wrap, adjust transfer accordingly
-                            transferSize = 1000000 - _tailIndex
+                            transferSize = Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - _tailIndex
                             'Copy from buffer to end of user buffer
                             Array.Copy(_channelBuffer, _tailIndex, buffer, readIndex, transferSize)
                             'Adjust user buffer pointers
@@ -213,7 +213,7 @@ Public Class DI145DigitalIn
                             ' After wrapping, the reader is in the writer's lap again.
                             _previousWrapCount = _currentWrapCount
 
-                        ElseIf _tailIndex + currentWrapSize = 1000000 Then
+                        ElseIf _tailIndex + currentWrapSize = Connections.Constants.DEFAULT_DATA_BUFFER_SIZE Then
                             'Copy from buffer to end of user buffer
                             Array.Copy(_channelBuffer, _tailIndex, buffer, readIndex, currentWrapSize)
                             'Adjust user buffer pointers
@@ -275,12 +275,12 @@ Public Class DI145DigitalIn
       Case _currentWrapCount
         points = _headIndex - _tailIndex
       Case Is < _currentWrapCount - 1
-        points = 1000000
+        points = Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
       Case Is < _currentWrapCount
         If _headIndex >= _tailIndex Then
-          points = 1000000
+          points = Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
         Else
-          points = 1000000 - (_tailIndex - _headIndex)
+          points = Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - (_tailIndex - _headIndex)
         End If
       Case Else
         ' Could have been disconnected or some other device error here.

@@ -137,15 +137,15 @@ Namespace Channels
                         ' The request runs past the end of the buffer, so it is copied in two
                         ' parts. Example: tail 999,990 and count 25 copy 10 samples from the end,
                         ' then 15 from index 0, and leave the tail at 15.
-                        If _tailIndex + count > 1000000 Then
-                            toBufferEnd = 1000000 - _tailIndex
+                        If _tailIndex + count > Connections.Constants.DEFAULT_DATA_BUFFER_SIZE Then
+                            toBufferEnd = Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - _tailIndex
                             Array.Copy(Me._channelBuffer, _tailIndex, buffer, dataOffset, toBufferEnd)
                             dataOffset = dataOffset + toBufferEnd
                             Array.Copy(Me._channelBuffer, 0, buffer, dataOffset, count - toBufferEnd)
                             dataOffset = dataOffset + (count - toBufferEnd)
                             _tailIndex = count - toBufferEnd
                             _previousWrapCount = _currentWrapCount
-                        ElseIf _tailIndex + count = 1000000 Then
+                        ElseIf _tailIndex + count = Connections.Constants.DEFAULT_DATA_BUFFER_SIZE Then
                             Array.Copy(Me._channelBuffer, _tailIndex, buffer, dataOffset, count)
                             dataOffset = dataOffset + count
                             _tailIndex = 0
@@ -185,12 +185,12 @@ Namespace Channels
             If tailWrapCount = _currentWrapCount Then
                 Return _headIndex - _tailIndex
             ElseIf tailWrapCount < _currentWrapCount - 1 Then
-                Return 1000000
+                Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
             ElseIf tailWrapCount < _currentWrapCount Then
                 If _headIndex >= _tailIndex Then
-                    Return 1000000
+                    Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
                 Else
-                    Return 1000000 - (_tailIndex - _headIndex)
+                    Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - (_tailIndex - _headIndex)
                 End If
             Else
                 Return -1
@@ -201,7 +201,7 @@ Namespace Channels
 #Region "Construction / Destruction"
         Friend Sub New(ByVal device As IDevice)
             _channelQueue = New Queue
-            _channelBuffer = New Int16(999999) {}
+            _channelBuffer = New Int16(Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - 1) {}
             _headIndex = 0
             _tailIndex = 0
             _Available = 0

@@ -45,7 +45,7 @@ Namespace Channels
         ''' </summary>
         Friend Sub New(ByVal device As IDevice)
             'create a Data buffer for each channel.
-            ReDim _channelBuffer(999999)
+            ReDim _channelBuffer(Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - 1)
 
             _headIndex = 0
             _tailIndex = 0
@@ -190,15 +190,15 @@ Namespace Channels
                             End If
 
                             'copy the first section of data
-                            If _tailIndex + firstSize > 1000000 Then
-                                secondSize = 1000000 - _tailIndex
+                            If _tailIndex + firstSize > Connections.Constants.DEFAULT_DATA_BUFFER_SIZE Then
+                                secondSize = Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - _tailIndex
                                 Array.Copy(_channelBuffer, _tailIndex, buffer, index, secondSize)
                                 index += secondSize
                                 Array.Copy(_channelBuffer, 0, buffer, index, (firstSize - secondSize))
                                 index += firstSize - secondSize
                                 _tailIndex = firstSize - secondSize
                                 _previousWrapCount = _currentWrapCount
-                            ElseIf _tailIndex + firstSize = 1000000 Then
+                            ElseIf _tailIndex + firstSize = Connections.Constants.DEFAULT_DATA_BUFFER_SIZE Then
                                 Array.Copy(_channelBuffer, _tailIndex, buffer, index, firstSize)
                                 index += firstSize
                                 _tailIndex = 0
@@ -242,12 +242,12 @@ Namespace Channels
                 Case _currentWrapCount
                     Return _headIndex - _tailIndex
                 Case Is < (_currentWrapCount - 1)
-                    Return 1000000
+                    Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
                 Case Is < _currentWrapCount
                     If _headIndex >= _tailIndex Then
-                        Return 1000000
+                        Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
                     Else
-                        Return 1000000 - (_tailIndex - _headIndex)
+                        Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - (_tailIndex - _headIndex)
                     End If
                 Case Else
                     Return -1

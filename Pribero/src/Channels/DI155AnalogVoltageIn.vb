@@ -28,7 +28,7 @@ Public Class DI155AnalogVoltageIn : Implements IAnalogVoltage, IIn
 
     Friend Sub New(ByVal device As IDevice)
         ' GetData and CalculateAvailablePoints hard-code this length of 1,000,000.
-        _channelBuffer = New Short(1000000 - 1) {}
+        _channelBuffer = New Short(Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - 1) {}
         _headIndex = 0
         _tailIndex = 0
         _Available = 0
@@ -191,15 +191,15 @@ Public Class DI155AnalogVoltageIn : Implements IAnalogVoltage, IIn
                     End If
                     ' Split copy across the buffer end. Tail 999,500 with count 1,000 copies 500
                     ' and then 500 from index 0, leaving the tail at 500.
-                    If ((_tailIndex + count) > 1000000) Then
-                        chunkSize = (1000000 - _tailIndex)
+                    If ((_tailIndex + count) > Connections.Constants.DEFAULT_DATA_BUFFER_SIZE) Then
+                        chunkSize = (Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - _tailIndex)
                         Array.Copy(_channelBuffer, _tailIndex, buffer, startBufferIndex, chunkSize)
                         startBufferIndex = startBufferIndex + chunkSize
                         Array.Copy(_channelBuffer, 0, buffer, startBufferIndex, (count - chunkSize))
                         startBufferIndex = startBufferIndex + (count - chunkSize)
                         _tailIndex = (count - chunkSize)
                         _previousWrapCount = _currentWrapCount
-                    ElseIf ((_tailIndex + count) = 1000000) Then
+                    ElseIf ((_tailIndex + count) = Connections.Constants.DEFAULT_DATA_BUFFER_SIZE) Then
                         Array.Copy(_channelBuffer, _tailIndex, buffer, startBufferIndex, count)
                         startBufferIndex = startBufferIndex + count
                         _tailIndex = 0
@@ -238,14 +238,14 @@ Public Class DI155AnalogVoltageIn : Implements IAnalogVoltage, IIn
             Case _currentWrapCount
                 Return _headIndex - _tailIndex
             Case Is < _currentWrapCount - 1
-                Return 1000000
+                Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
             Case Is < _currentWrapCount
                 If _headIndex >= _tailIndex Then
-                    Return 1000000
+                    Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
                 Else
                     ' One wrap behind: unread samples run from the tail to the end, then from 0 to
                     ' the head.
-                    Return 1000000 - (_tailIndex - _headIndex)
+                    Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - (_tailIndex - _headIndex)
                 End If
             Case Else
                 Return -1

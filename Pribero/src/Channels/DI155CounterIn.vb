@@ -20,7 +20,7 @@ Public Class DI155CounterIn : Implements ICounter, IIn
     Friend _Available As Integer = 0
     Friend _sampleRate As Double = 0.0
     Friend Sub New(ByVal device As IDevice)
-        _channelBuffer = New Short(1000000 - 1) {}
+        _channelBuffer = New Short(Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - 1) {}
         _headIndex = 0
         _tailIndex = 0
         _Device = device
@@ -138,15 +138,15 @@ Public Class DI155CounterIn : Implements ICounter, IIn
                     End If
                     ' Wraps the copy at 1,000,000. Tail 998,000 with count 4,000 copies 2,000 and
                     ' then 2,000, leaving the tail at 2,000.
-                    If ((_tailIndex + count) > 1000000) Then
-                        chunkSize = (1000000 - _tailIndex)
+                    If ((_tailIndex + count) > Connections.Constants.DEFAULT_DATA_BUFFER_SIZE) Then
+                        chunkSize = (Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - _tailIndex)
                         Array.Copy(_channelBuffer, _tailIndex, buffer, startBufferIndex, chunkSize)
                         startBufferIndex = startBufferIndex + chunkSize
                         Array.Copy(_channelBuffer, 0, buffer, startBufferIndex, (count - chunkSize))
                         startBufferIndex = startBufferIndex + (count - chunkSize)
                         _tailIndex = (count - chunkSize)
                         _previousWrapCount = _currentWrapCount
-                    ElseIf ((_tailIndex + count) = 1000000) Then
+                    ElseIf ((_tailIndex + count) = Connections.Constants.DEFAULT_DATA_BUFFER_SIZE) Then
                         Array.Copy(_channelBuffer, _tailIndex, buffer, startBufferIndex, count)
                         startBufferIndex = startBufferIndex + count
                         _tailIndex = 0
@@ -185,12 +185,12 @@ Public Class DI155CounterIn : Implements ICounter, IIn
             Case _currentWrapCount
                 Return _headIndex - _tailIndex
             Case Is < _currentWrapCount - 1
-                Return 1000000
+                Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
             Case Is < _currentWrapCount
                 If _headIndex >= _tailIndex Then
-                    Return 1000000
+                    Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
                 Else
-                    Return 1000000 - (_tailIndex - _headIndex)
+                    Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - (_tailIndex - _headIndex)
                 End If
             Case Else
                 Return -1

@@ -30,8 +30,8 @@ Public Class DI155DigitalIn
 	Friend _sampleRate As Double = 0
 	
 	Friend Sub New(ByVal device As Devices.IDevice)
-		' This size must match the 1000000 literals in GetData and CalculateAvailablePoints.
-		_channelBuffer = New Short(999999) {}
+		' GetData and CalculateAvailablePoints wrap at this same size.
+		_channelBuffer = New Short(Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - 1) {}
 		_headIndex = 0
 		_tailIndex = 0
 		Me._Device = device
@@ -155,9 +155,9 @@ Public Class DI155DigitalIn
 							
 						' Example: tail 999,900 and block 300 copy 100 samples from the end and
 						' 200 from the start, leaving the tail at 200.
-						If (_tailIndex + blockSize > 1000000) Then
+						If (_tailIndex + blockSize > Connections.Constants.DEFAULT_DATA_BUFFER_SIZE) Then
 							'Copy up to the end of the buffer
-                            [partial] = (1000000 - _tailIndex)
+                            [partial] = (Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - _tailIndex)
                             Array.Copy(_channelBuffer, _tailIndex, buffer, pos, [partial])
                             pos += [partial]
 		
@@ -167,7 +167,7 @@ Public Class DI155DigitalIn
 		
 							_tailIndex = blockSize - [partial]
 							_previousWrapCount = _currentWrapCount
-						ElseIf (_tailIndex + blockSize = 1000000) Then
+						ElseIf (_tailIndex + blockSize = Connections.Constants.DEFAULT_DATA_BUFFER_SIZE) Then
                             Array.Copy(_channelBuffer, _tailIndex, buffer, pos, blockSize)
                             pos += blockSize
 		
@@ -219,14 +219,14 @@ Public Class DI155DigitalIn
 
 		If (prevWrapCnt < _currentWrapCount - 1) Then
 			'We're at least 2+ wraps behind
-			Return 1000000
+			Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
 		End If
 
 		If (prevWrapCnt < _currentWrapCount) Then
 			If (_headIndex >= _tailIndex) Then
-				Return 1000000
+				Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
 			End If
-			Return 1000000 - (_tailIndex - _headIndex)
+			Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - (_tailIndex - _headIndex)
 		End If
 
 		'This cannot happen...

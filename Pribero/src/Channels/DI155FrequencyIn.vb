@@ -31,7 +31,7 @@ Public Class DI155FrequencyIn : Implements IFrequency, IIn
     Friend Sub New(ByVal device As IDevice)
         ' Every index test in GetData and CalculateAvailablePoints assumes this exact length of
         ' 1,000,000, so change them together.
-        _channelBuffer = New Short(1000000 - 1) {}
+        _channelBuffer = New Short(Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - 1) {}
         _headIndex = 0
         _tailIndex = 0
         _Device = device
@@ -222,15 +222,15 @@ Public Class DI155FrequencyIn : Implements IFrequency, IIn
                     ' The read crosses the end of the buffer, so copy up to the end and then the
                     ' rest from index 0. Example: tail 999,000 and count 3,000 copy 1,000, then
                     ' 2,000, and leave the tail at 2,000.
-                    If ((_tailIndex + count) > 1000000) Then
-                        chunkSize = (1000000 - _tailIndex)
+                    If ((_tailIndex + count) > Connections.Constants.DEFAULT_DATA_BUFFER_SIZE) Then
+                        chunkSize = (Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - _tailIndex)
                         Array.Copy(_channelBuffer, _tailIndex, buffer, startBufferIndex, chunkSize)
                         startBufferIndex = startBufferIndex + chunkSize
                         Array.Copy(_channelBuffer, 0, buffer, startBufferIndex, (count - chunkSize))
                         startBufferIndex = startBufferIndex + (count - chunkSize)
                         _tailIndex = (count - chunkSize)
                         _previousWrapCount = _currentWrapCount
-                    ElseIf ((_tailIndex + count) = 1000000) Then
+                    ElseIf ((_tailIndex + count) = Connections.Constants.DEFAULT_DATA_BUFFER_SIZE) Then
                         Array.Copy(_channelBuffer, _tailIndex, buffer, startBufferIndex, count)
                         startBufferIndex = startBufferIndex + count
                         _tailIndex = 0
@@ -273,16 +273,16 @@ Public Class DI155FrequencyIn : Implements IFrequency, IIn
                 Return _headIndex - _tailIndex
             Case Is < _currentWrapCount - 1
                 ' The reader is two or more wraps behind, so the whole buffer counts as unread.
-                Return 1000000
+                Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
             Case Is < _currentWrapCount
                 ' One wrap behind with the head at or past the tail means the writer overtook the
                 ' reader, which is reported as a full buffer.
                 If _headIndex >= _tailIndex Then
-                    Return 1000000
+                    Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
                 Else
                     ' Example: tail 900,000 and head 100,000 give 1,000,000 - 800,000 = 200,000
                     ' unread.
-                    Return 1000000 - (_tailIndex - _headIndex)
+                    Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - (_tailIndex - _headIndex)
                 End If
             Case Else
                 Return -1

@@ -2,7 +2,7 @@ Namespace Connections
 Friend NotInheritable Class Constants
 	Public Const Manufacturer As String = "PRIBERO Instruments, Inc"
 	''' <summary>
-	''' Same value as the DI155DigitalIn ring size, which uses literals instead of this constant.
+	''' The number of scans each ring buffer holds, a channel's and the device's interleaved one.
 	''' </summary>
 	Public Const DEFAULT_DATA_BUFFER_SIZE As Integer = 1000000 
 	Public Sub New()

@@ -245,7 +245,7 @@ Public Class DI145
         End If
 
         'Initialize data buffer!
-        retval = _channelsEnabled * 1000000
+        retval = _channelsEnabled * Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
         'Set up data arrays
         ReDim _DataBuffer((retval) - 1)
         Thread.Sleep(100)
@@ -392,9 +392,9 @@ Public Class DI145
                             scansReturned = availableScans
                         End If
                         'Add code to copy values to read buffer here
-                        If _interleavedTailIndex + (scansReturned * _channelsEnabled) > (1000000 * _channelsEnabled) Then
+                        If _interleavedTailIndex + (scansReturned * _channelsEnabled) > (Connections.Constants.DEFAULT_DATA_BUFFER_SIZE * _channelsEnabled) Then
                             'Copy from tail to end of _channelBuffer and load into read buffer
-                            pointsReturned = ((1000000 * _channelsEnabled) - _interleavedTailIndex)
+                            pointsReturned = ((Connections.Constants.DEFAULT_DATA_BUFFER_SIZE * _channelsEnabled) - _interleavedTailIndex)
                             System.Array.Copy(_DataBuffer, _interleavedTailIndex, buffer, bufferOffset, pointsReturned)
                             'Copy from beginning of _channelBuffer and load into read buffer
                             bufferOffset += pointsReturned
@@ -405,7 +405,7 @@ Public Class DI145
                             _previousWrapCount = _currentWrapCount
                             'Move bufferoffset to proper tail
                             bufferOffset += ((scansReturned * _channelsEnabled) - pointsReturned)
-                        ElseIf _interleavedTailIndex + (scansReturned * _channelsEnabled) = (1000000 * _channelsEnabled) Then
+                        ElseIf _interleavedTailIndex + (scansReturned * _channelsEnabled) = (Connections.Constants.DEFAULT_DATA_BUFFER_SIZE * _channelsEnabled) Then
                             'Copy from tail to end
                             System.Array.Copy(_DataBuffer, _interleavedTailIndex, buffer, bufferOffset, scansReturned * _channelsEnabled)
                             'Shift up _interleavedTailIndex
@@ -699,7 +699,7 @@ Public Class DI145
                                     CType(_Channels(_scanList(channelOffset).Number), DI145AnalogVoltageIn)._channelBuffer(scanListOffset) = _DataBuffer(bufferIndex)
                                     'Increment local pointer for indexing occurs at next point
 
-                                    scanListOffset = (scanListOffset + 1) Mod 1000000
+                                    scanListOffset = (scanListOffset + 1) Mod Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
                                     'Increment headIndexes only is required to prevent overwrite of data
                                     CType(_Channels(_scanList(channelOffset).Number), DI145AnalogVoltageIn)._headIndex = scanListOffset
                                     'Check for overwrite
@@ -708,7 +708,7 @@ Public Class DI145
                                         'when the read method does its thing.
                                         CType(_Channels(_scanList(channelOffset).Number), DI145AnalogVoltageIn)._tailIndex += 1
                                         'check for wrap
-                                        If CType(_Channels(_scanList(channelOffset).Number), DI145AnalogVoltageIn)._tailIndex >= 1000000 Then
+                                        If CType(_Channels(_scanList(channelOffset).Number), DI145AnalogVoltageIn)._tailIndex >= Connections.Constants.DEFAULT_DATA_BUFFER_SIZE Then
                                             CType(_Channels(_scanList(channelOffset).Number), DI145AnalogVoltageIn)._tailIndex = 0
                                         End If
                                     End If
@@ -722,7 +722,7 @@ Public Class DI145
 
                                     CType(_Channels(_scanList(channelOffset).Number), DI145DigitalIn)._channelBuffer(scanListOffset) = _DataBuffer(bufferIndex)
                                     'Increment local pointer for indexing occurs at next point
-                                    scanListOffset = (scanListOffset + 1) Mod 1000000
+                                    scanListOffset = (scanListOffset + 1) Mod Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
                                     'Increment headIndexes only is required to prevent overwrite of data
                                     CType(_Channels(_scanList(channelOffset).Number), DI145DigitalIn)._headIndex = scanListOffset
                                     'Check for overwrite
@@ -731,7 +731,7 @@ Public Class DI145
                                         'when the read method does its thing.
                                         CType(_Channels(_scanList(channelOffset).Number), DI145DigitalIn)._tailIndex += 1
                                         'check for wrap
-                                        If CType(_Channels(_scanList(channelOffset).Number), DI145DigitalIn)._tailIndex >= 1000000 Then
+                                        If CType(_Channels(_scanList(channelOffset).Number), DI145DigitalIn)._tailIndex >= Connections.Constants.DEFAULT_DATA_BUFFER_SIZE Then
                                             CType(_Channels(_scanList(channelOffset).Number), DI145DigitalIn)._tailIndex = 0
                                         End If
                                     End If
@@ -811,15 +811,15 @@ Public Class DI145
             Return (_headIndex - _interleavedTailIndex) \ (_channelsEnabled)
         ElseIf interleavedCurrentWrapCount < _currentWrapCount - 1 Then
             'If data has wrapped around entire buffer than number of points available equals buffer length
-            Return 1000000
+            Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
         ElseIf interleavedCurrentWrapCount < _currentWrapCount Then
             'If headIndex is in front of bufferpointer
             If (_headIndex >= _interleavedTailIndex) Then
-                Return 1000000
+                Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
             Else
                 ' Division binds first. For example, tail 100, head 40 and 2 channels give 1000000
                 ' - 30 = 999970.
-                pointsAvailable = (1000000 - (_interleavedTailIndex - _headIndex) \ (_channelsEnabled))
+                pointsAvailable = (Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - (_interleavedTailIndex - _headIndex) \ (_channelsEnabled))
                 Return pointsAvailable
             End If
             'If interleavedCurrentWrapCounts are incorrect then return default

@@ -282,7 +282,7 @@ Namespace Devices
                 Dim textRead As String = System.Text.Encoding.ASCII.GetString(tempBuffer)
             End If
             ' Initialize data buffer size based on new lastscan value
-            lastScan = _channelsEnabled * 1000000 ' Hardcoded for DI-149
+            lastScan = _channelsEnabled * Connections.Constants.DEFAULT_DATA_BUFFER_SIZE ' Hardcoded for DI-149
             ' The buffer holds 1,000,000 scans of _channelsEnabled values each, e.g. 3 channels
             ' give 3,000,000 Shorts. GetInterleavedData and CalculateAvailableScans hard-code the
             ' same 1,000,000, so all three must change together.
@@ -427,11 +427,11 @@ Namespace Devices
                             End If
                             ' Copy data, work carefully with interleave wrapping offsets and check for buffer wraps
                             ' Case 1: tail close to the end of the data buffer when wrap occus
-                            If _interleavedTailIndex + channelsToCopy * _channelsEnabled > 1000000 * _channelsEnabled Then
+                            If _interleavedTailIndex + channelsToCopy * _channelsEnabled > Connections.Constants.DEFAULT_DATA_BUFFER_SIZE * _channelsEnabled Then
                                 ' Split copy example: with 2 channels (buffer 2,000,000), tail
                                 ' 1,999,996 and 5 scans = 10 values, 4 values come from the end
                                 ' and 6 from the start.
-                                localIndexOffset = 1000000 * _channelsEnabled - _interleavedTailIndex
+                                localIndexOffset = Connections.Constants.DEFAULT_DATA_BUFFER_SIZE * _channelsEnabled - _interleavedTailIndex
                                 System.Array.Copy(_DataBuffer, _interleavedTailIndex, buffer, buffIndex, localIndexOffset)
                                 buffIndex += localIndexOffset
                                 System.Array.Copy(_DataBuffer, 0, buffer, buffIndex, channelsToCopy * _channelsEnabled - localIndexOffset)
@@ -445,7 +445,7 @@ Namespace Devices
 
 
                                 ' Case 2: tail at the wrap, then advance to the next channel to copy, account for new wrap
-                                If _interleavedTailIndex + channelsToCopy * _channelsEnabled = 1000000 * _channelsEnabled Then
+                                If _interleavedTailIndex + channelsToCopy * _channelsEnabled = Connections.Constants.DEFAULT_DATA_BUFFER_SIZE * _channelsEnabled Then
                                     System.Array.Copy(_DataBuffer, _interleavedTailIndex, buffer, buffIndex, channelsToCopy * _channelsEnabled)
                                     ' The copy ended exactly at the end of the buffer, so the tail
                                     ' restarts at 0 on the head's pass.
@@ -820,7 +820,7 @@ Namespace Devices
                                 CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._channelBuffer(writeIndex \ _channelsEnabled) = _DataBuffer(writeIndex)
                                 ' After copying the value into the channel's buffer, reset the channel's pointers and manage potential wrap situations 
                                 ' Equate local head index to the current chanel index, which will wrap back to the origion of the channel's buffer
-                                CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._headIndex = (writeIndex \ _channelsEnabled + 1) Mod 1000000
+                                CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._headIndex = (writeIndex \ _channelsEnabled + 1) Mod Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
                                 ' If head index = tail index step advance the tail which brings resulting in tail following the head
                                 If CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._tailIndex = CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._headIndex Then
                                     ' When the channel head reaches its tail, the tail is pushed
@@ -828,7 +828,7 @@ Namespace Devices
                                     ' than read again.
                                     CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._tailIndex += 1
                                     ' Reset the tail to the beginning of the buffer
-                                    If CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._tailIndex >= 1000000 Then
+                                    If CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._tailIndex >= Connections.Constants.DEFAULT_DATA_BUFFER_SIZE Then
                                         CType(_Channels(channelNumber), Pribero.Channels.DI149AnalogVoltageIn)._tailIndex = 0
                                     End If
                                 End If
@@ -853,11 +853,11 @@ Namespace Devices
                                 ' scan 2.
                                 CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._channelBuffer(writeIndex \ _channelsEnabled) = _DataBuffer(writeIndex)
                                 ' The channel head points one past the scan just written.
-                                CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._headIndex = (writeIndex \ _channelsEnabled + 1) Mod 1000000
+                                CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._headIndex = (writeIndex \ _channelsEnabled + 1) Mod Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
                                 ' If head index = tail index step advance the tail which brings resulting in tail following the head
                                 If CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._tailIndex = CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._headIndex Then
                                     CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._tailIndex += 1
-                                    If CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._tailIndex >= 1000000 Then
+                                    If CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._tailIndex >= Connections.Constants.DEFAULT_DATA_BUFFER_SIZE Then
                                         CType(_Channels(channelNumber), Pribero.Channels.DI149DigitalIn)._tailIndex = 0
                                     End If
                                 End If
@@ -878,11 +878,11 @@ Namespace Devices
                                 _DataBuffer(writeIndex) = (((DeviceBuffer(i + 1) And 254) << 6) Or ((DeviceBuffer(i) >> 1) And 127))
                                 CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._channelBuffer(writeIndex \ _channelsEnabled) = _DataBuffer(writeIndex)
                                 ' The channel head points one past the scan just written, back to 0 at the ring's end
-                                CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._headIndex = (writeIndex \ _channelsEnabled + 1) Mod 1000000
+                                CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._headIndex = (writeIndex \ _channelsEnabled + 1) Mod Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
                                 ' If head index = tail index step advance the tail which brings resulting in tail following the head
                                 If CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._tailIndex = CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._headIndex Then
                                     CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._tailIndex += 1
-                                    If CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._tailIndex >= 1000000 Then
+                                    If CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._tailIndex >= Connections.Constants.DEFAULT_DATA_BUFFER_SIZE Then
                                         CType(_Channels(channelNumber), Pribero.Channels.DI149CounterIn)._tailIndex = 0
                                     End If
                                 End If
@@ -899,11 +899,11 @@ Namespace Devices
                                 _DataBuffer(writeIndex) = (((DeviceBuffer(i + 1) And 254) << 6) Or ((DeviceBuffer(i) >> 1) And 127))
                                 CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._channelBuffer(writeIndex \ _channelsEnabled) = _DataBuffer(writeIndex)
                                 ' The channel head points one past the scan just written, back to 0 at the ring's end
-                                CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._headIndex = (writeIndex \ _channelsEnabled + 1) Mod 1000000
+                                CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._headIndex = (writeIndex \ _channelsEnabled + 1) Mod Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
                                 ' If head index = tail index step advance the tail which brings resulting in tail following the head
                                 If CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._tailIndex = CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._headIndex Then
                                     CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._tailIndex += 1
-                                    If CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._tailIndex >= 1000000 Then
+                                    If CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._tailIndex >= Connections.Constants.DEFAULT_DATA_BUFFER_SIZE Then
                                         CType(_Channels(channelNumber), Pribero.Channels.DI149FrequencyIn)._tailIndex = 0
                                     End If
                                 End If
@@ -979,15 +979,15 @@ Namespace Devices
                     Return tempScans
                 ElseIf tailWrapCount < _currentWrapCount - 1 Then
                     ' head is over one wrap ahead, data has been lost
-                    Return 1000000
+                    Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
                 ElseIf tailWrapCount < _currentWrapCount Then 'tailWrap < headWrap
                     ' Head is one pass ahead of the tail, Get scans all the way to the end of the buffer plus scans to the  head offset
                     ' Handle case when the buffer was caught up before the data passed
                     If _headIndex >= _InterleavedTailIndex Then
-                        Return 1000000
+                        Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
                     Else
                         ' Do head to tail interleave conversion to scans while wrap has not caught up
-                        Return 1000000 - ((_InterleavedTailIndex - _headIndex) \ _channelsEnabled)
+                        Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - ((_InterleavedTailIndex - _headIndex) \ _channelsEnabled)
                     End If
                 Else
                     ' Trap error other than wrap and gap calculations

@@ -254,7 +254,7 @@ Namespace Devices
             End If
 
             ' Set up the data buffer; it depends on the channel enables
-            ReDim _DataBuffer(0 To (_channelsEnabled * 1000000) - 1)
+            ReDim _DataBuffer(0 To (_channelsEnabled * Connections.Constants.DEFAULT_DATA_BUFFER_SIZE) - 1)
 
             ' Calculate the constants of the analog and frequency channels
             System.Threading.Thread.Sleep(100)
@@ -402,13 +402,13 @@ Namespace Devices
                             ' Note we copy scan groups not channels,
                             ' Therefore copy entire scans or wrap around
                             ' one entire scan
-                            If _interleavedTailIndex + copyGroup * (_channelsEnabled) > (1000000 * _channelsEnabled) Then
+                            If _interleavedTailIndex + copyGroup * (_channelsEnabled) > (Connections.Constants.DEFAULT_DATA_BUFFER_SIZE * _channelsEnabled) Then
                                 ' 1000000 * _channelsEnabled is the buffer length set in Start,
                                 ' one million scans; CalculateAvailableScans uses the same scan
                                 ' count. For example, 2 channels, tail 1,999,990 and 10 scans
                                 ' requested copy 10 values from the end, then 10 from the start,
                                 ' and the tail becomes 10.
-                                Dim toBufferEnd As Integer = (1000000 * _channelsEnabled) - _interleavedTailIndex
+                                Dim toBufferEnd As Integer = (Connections.Constants.DEFAULT_DATA_BUFFER_SIZE * _channelsEnabled) - _interleavedTailIndex
 
                                 System.Array.Copy(_DataBuffer, _interleavedTailIndex, buffer, bufferOffset, toBufferEnd)
 
@@ -419,7 +419,7 @@ Namespace Devices
                                 _interleavedTailIndex = copyGroup * _channelsEnabled - toBufferEnd
                                 _previousWrapCount = _currentWrapCount
                                 bufferOffset = bufferOffset + (copyGroup * _channelsEnabled - toBufferEnd)
-                            ElseIf _interleavedTailIndex + copyGroup * _channelsEnabled = (1000000 * _channelsEnabled) Then
+                            ElseIf _interleavedTailIndex + copyGroup * _channelsEnabled = (Connections.Constants.DEFAULT_DATA_BUFFER_SIZE * _channelsEnabled) Then
                                 'This condition occurs only when all scans are available
                                 'Essentially copy all of the data from the end of the buffer
                                 'To the beginning of the buffer.
@@ -724,12 +724,12 @@ Namespace Devices
                                 ' _channelsEnabled, and the channel head is left one past the scan
                                 ' just written.
                                 CType(_Channels(sample), Pribero.Channels.DI155AnalogVoltageIn)._channelBuffer(writeIndex \ _channelsEnabled) = _DataBuffer(writeIndex)
-                                CType(_Channels(sample), Pribero.Channels.DI155AnalogVoltageIn)._headIndex = ((writeIndex \ _channelsEnabled) + 1) Mod 1000000
+                                CType(_Channels(sample), Pribero.Channels.DI155AnalogVoltageIn)._headIndex = ((writeIndex \ _channelsEnabled) + 1) Mod Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
                                 ' When the channel head reaches its tail, the tail is pushed one
                                 ' place ahead, dropping the oldest sample.
                                 If CType(_Channels(sample), Pribero.Channels.DI155AnalogVoltageIn)._tailIndex = CType(_Channels(sample), Pribero.Channels.DI155AnalogVoltageIn)._headIndex Then
                                     CType(_Channels(sample), Pribero.Channels.DI155AnalogVoltageIn)._tailIndex += 1
-                                    If CType(_Channels(sample), Pribero.Channels.DI155AnalogVoltageIn)._tailIndex >= 1000000 Then
+                                    If CType(_Channels(sample), Pribero.Channels.DI155AnalogVoltageIn)._tailIndex >= Connections.Constants.DEFAULT_DATA_BUFFER_SIZE Then
                                         CType(_Channels(sample), Pribero.Channels.DI155AnalogVoltageIn)._tailIndex = 0
                                     End If
                                 End If
@@ -746,10 +746,10 @@ Namespace Devices
                                 ' If we are pointing to a digital channel
                                 _DataBuffer(writeIndex) = CType(((nextbytes(i + 1) And 30) Or ((nextbytes(i) And 128) >> 7)), Short)
                                 CType(_Channels(sample), Pribero.Channels.DI155DigitalIn)._channelBuffer(writeIndex \ _channelsEnabled) = _DataBuffer(writeIndex)
-                                CType(_Channels(sample), Pribero.Channels.DI155DigitalIn)._headIndex = ((writeIndex \ _channelsEnabled) + 1) Mod 1000000
+                                CType(_Channels(sample), Pribero.Channels.DI155DigitalIn)._headIndex = ((writeIndex \ _channelsEnabled) + 1) Mod Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
                                 If CType(_Channels(sample), Pribero.Channels.DI155DigitalIn)._tailIndex = CType(_Channels(sample), Pribero.Channels.DI155DigitalIn)._headIndex Then
                                     CType(_Channels(sample), Pribero.Channels.DI155DigitalIn)._tailIndex += 1
-                                    If CType(_Channels(sample), Pribero.Channels.DI155DigitalIn)._tailIndex >= 1000000 Then
+                                    If CType(_Channels(sample), Pribero.Channels.DI155DigitalIn)._tailIndex >= Connections.Constants.DEFAULT_DATA_BUFFER_SIZE Then
                                         CType(_Channels(sample), Pribero.Channels.DI155DigitalIn)._tailIndex = 0
                                     End If
                                 End If
@@ -762,10 +762,10 @@ Namespace Devices
                             ElseIf TypeOf _Channels(sample) Is DI155CounterIn Then
                                 _DataBuffer(writeIndex) = CType(((nextbytes(i + 1) And 254) << 6) Or (CByte((nextbytes(i) >> 1)) And 127), Short)
                                 CType(_Channels(sample), DI155CounterIn)._channelBuffer(writeIndex \ _channelsEnabled) = _DataBuffer(writeIndex)
-                                CType(_Channels(sample), DI155CounterIn)._headIndex = ((writeIndex \ _channelsEnabled) + 1) Mod 1000000
+                                CType(_Channels(sample), DI155CounterIn)._headIndex = ((writeIndex \ _channelsEnabled) + 1) Mod Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
                                 If CType(_Channels(sample), DI155CounterIn)._tailIndex = CType(_Channels(sample), DI155CounterIn)._headIndex Then
                                     CType(_Channels(sample), DI155CounterIn)._tailIndex += 1
-                                    If CType(_Channels(sample), DI155CounterIn)._tailIndex >= 1000000 Then
+                                    If CType(_Channels(sample), DI155CounterIn)._tailIndex >= Connections.Constants.DEFAULT_DATA_BUFFER_SIZE Then
                                         CType(_Channels(sample), DI155CounterIn)._tailIndex = 0
                                     End If
                                 End If
@@ -778,10 +778,10 @@ Namespace Devices
                             ElseIf TypeOf _Channels(sample) Is DI155FrequencyIn Then
                                 _DataBuffer(writeIndex) = CType(((nextbytes(i + 1) And 254) << 6) Or (CByte((nextbytes(i) >> 1)) And 127), Short)
                                 CType(_Channels(sample), DI155FrequencyIn)._channelBuffer(writeIndex \ _channelsEnabled) = _DataBuffer(writeIndex)
-                                CType(_Channels(sample), DI155FrequencyIn)._headIndex = ((writeIndex \ _channelsEnabled) + 1) Mod 1000000
+                                CType(_Channels(sample), DI155FrequencyIn)._headIndex = ((writeIndex \ _channelsEnabled) + 1) Mod Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
                                 If CType(_Channels(sample), DI155FrequencyIn)._tailIndex = CType(_Channels(sample), DI155FrequencyIn)._headIndex Then
                                     CType(_Channels(sample), DI155FrequencyIn)._tailIndex += 1
-                                    If CType(_Channels(sample), DI155FrequencyIn)._tailIndex >= 1000000 Then
+                                    If CType(_Channels(sample), DI155FrequencyIn)._tailIndex >= Connections.Constants.DEFAULT_DATA_BUFFER_SIZE Then
                                         CType(_Channels(sample), DI155FrequencyIn)._tailIndex = 0
                                     End If
                                 End If
@@ -844,16 +844,16 @@ Namespace Devices
                 Return ((_headIndex - _interleavedTailIndex) \ _channelsEnabled)
             Else
                 If (tailWrapCount < _currentWrapCount - 1) Then
-                    Return 1000000
+                    Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
                 Else
                     If (tailWrapCount < _currentWrapCount) Then
                         If (_headIndex >= _interleavedTailIndex) Then
-                            Return 1000000
+                            Return Connections.Constants.DEFAULT_DATA_BUFFER_SIZE
                         Else
                             ' One wrap behind with the head short of the tail. For example, 2
                             ' channels, tail 1,999,980 and head 20 give 1,000,000 - 999,980 = 20
                             ' scans: 10 before the end and 10 after the start.
-                            Return (1000000 - (_interleavedTailIndex - _headIndex) \ _channelsEnabled)
+                            Return (Connections.Constants.DEFAULT_DATA_BUFFER_SIZE - (_interleavedTailIndex - _headIndex) \ _channelsEnabled)
                         End If
                     Else
                         Return -1
